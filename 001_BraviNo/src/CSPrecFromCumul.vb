@@ -51,7 +51,7 @@ Public Class CSPrecFromCumul
         Get
             ' Need to calc values to get first time
             If Not mIsComputed Then Me.Compute()
-            Return MyBase.Item(0)
+            Return MyBase.Dates(0)
         End Get
         Set(ByVal NewTime As Date)
             MyBase.FirstTime = NewTime
@@ -68,7 +68,7 @@ Public Class CSPrecFromCumul
             If MyBase.Count = 0 Then
                 Return Date.MinValue
             Else
-                Return MyBase.Item(MyBase.Count - 1)
+                Return MyBase.Dates(MyBase.Count - 1)
             End If
         End Get
     End Property

@@ -66,7 +66,7 @@ Public Class CSPrecFromDayAverage
         Get
             ' Need to calc values to get first time
             If Not mIsComputed Then Me.Compute()
-            Return MyBase.Item(0)
+            Return MyBase.Dates(0)
         End Get
         Set(ByVal NewTime As Date)
             MyBase.FirstTime = NewTime
@@ -78,7 +78,7 @@ Public Class CSPrecFromDayAverage
         Get
             ' Need to calc values to get last time
             If Not mIsComputed Then Me.Compute()
-            Return MyBase.Item(MyBase.Count - 1)
+            Return MyBase.Dates(MyBase.Count - 1)
         End Get
     End Property
 

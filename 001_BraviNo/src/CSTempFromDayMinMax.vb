@@ -46,7 +46,7 @@ Public Class CSTempfromDayMinMax
     Public Overrides Property FirstTime As Date
         Get
             If Not mIsComputed Then Compute()
-            Return MyBase.Item(0)
+            Return MyBase.Dates(0)
         End Get
         Set(value As Date)
             MyBase.FirstTime = value
@@ -57,7 +57,7 @@ Public Class CSTempfromDayMinMax
         Get
             If Not mIsComputed Then Compute()
             If Count = 0 Then Return Nothing
-            Return MyBase.Item(Count - 1)
+            Return MyBase.Dates(Count - 1)
         End Get
     End Property
 

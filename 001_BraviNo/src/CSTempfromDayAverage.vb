@@ -54,7 +54,7 @@ Public Class CSTempFromDayAverage
         Get
             ' The series is computed lazily on first access after any input changes.
             If Not mIsComputed Then Compute()
-            Return MyBase.Item(0)
+            Return MyBase.Dates(0)
         End Get
         Set(value As Date)
             MyBase.FirstTime = value
@@ -66,7 +66,7 @@ Public Class CSTempFromDayAverage
             If Not mIsComputed Then Compute()
             ' An empty series returns the default Date instead of reading index -1.
             If Count = 0 Then Return Nothing
-            Return MyBase.Item(Count - 1)
+            Return MyBase.Dates(Count - 1)
         End Get
     End Property
 

@@ -409,7 +409,7 @@ Public Class DataAnalyzer
                 Dim MaxValue As Single = 0
 
                 For i = 0 To tempSensor.Count - 1
-                    If tempSensor.Times(i) >= DS.Stations(0).Sensors(0)(0).AddHours(StartHour) And tempSensor.Times(i) <= DS.Stations(0).Sensors(0)(0).AddHours(EndHour) Then
+                    If tempSensor.Time(i) >= DS.Stations(0).Sensors(0)(0).AddHours(StartHour) And tempSensor.Time(i) <= DS.Stations(0).Sensors(0)(0).AddHours(EndHour) Then
                         If tempSensor.Values(i) > MaxValue Then
                             MaxValue = tempSensor.Values(i)
                         End If
@@ -477,10 +477,10 @@ Public Class DataAnalyzer
                                 If Not mLeadTime Mod 24 = 0 Then
                                     For i As Integer = 0 To sen.Count - 1
                                         Dim tempDate As New DateTime
-                                        If sen.Times(i).Hour >= 0 And sen.Times(i).Hour <= 6 Then
-                                            tempDate = sen.Times(i).AddHours(mLeadTime + 6)
+                                        If sen.Time(i).Hour >= 0 And sen.Time(i).Hour <= 6 Then
+                                            tempDate = sen.Time(i).AddHours(mLeadTime + 6)
                                         Else
-                                            tempDate = sen.Times(i).AddHours(mLeadTime + 6 + 24)
+                                            tempDate = sen.Time(i).AddHours(mLeadTime + 6 + 24)
                                         End If
                                         Dim tempValue As Single = sen.Values(i)
                                         tempSen.AddOrReplace(tempDate, tempValue)
@@ -490,7 +490,7 @@ Public Class DataAnalyzer
 
                                     For i As Integer = 0 To sen.Count - 1
                                         Dim tempDate As New DateTime
-                                        tempDate = sen.Times(i).AddHours(mLeadTime)
+                                        tempDate = sen.Time(i).AddHours(mLeadTime)
                                         Dim tempValue As Single = sen.Values(i)
                                         tempSen.AddOrReplace(tempDate, tempValue)
                                     Next
@@ -629,7 +629,7 @@ Public Class DataAnalyzer
                         End Select
 
                         ' Each quantile point takes its time from member 1 at the same index.
-                        Dim tempValuePoint As New Point(listOfMemberDS(0).Stations(i).Sensors(z).Times(k), tempValues)
+                        Dim tempValuePoint As New Point(listOfMemberDS(0).Stations(i).Sensors(z).Time(k), tempValues)
                         DirectCast(listofQuantilesDataSet(u).Stations(i).Sensors(z), MeasuredSensor).listOfPoints.Add(tempValuePoint)
                     Next
 

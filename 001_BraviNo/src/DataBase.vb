@@ -497,7 +497,7 @@ Public Class DataBase
                         ' through ds.ReplaceDatasetCharacters. Any failure in these rename checks
                         ' is swallowed and the dataset is still written under its current
                         ' FileName.
-                        If LCase(ds(False)).Contains(".zip") Then
+                        If LCase(ds.FullFileName(False)).Contains(".zip") Then
                             Dim fi As New System.IO.FileInfo(ds.OldFullFileName)
                             If fi.Exists Then
                                 Dim newFilename As String = ""
@@ -509,7 +509,7 @@ Public Class DataBase
                                 If currentDatasetDescription = desiredDatasetDescription Then
                                     ' File names are already conform
                                 Else
-                                    If ds(False).Contains(".single") Then
+                                    If ds.FullFileName(False).Contains(".single") Then
                                         newFilename = desiredDatasetDescription + ".single.zip"
                                     Else
                                         newFilename = desiredDatasetDescription + ".zip"
@@ -525,7 +525,7 @@ Public Class DataBase
 
                         ' Same rule for ".newFS" names: the current name without ".newFS" must
                         ' equal the cleaned description.
-                        If ds(False).Contains(".newFS") Then
+                        If ds.FullFileName(False).Contains(".newFS") Then
                             Dim fi As New System.IO.FileInfo(ds.OldFullFileName)
                             If fi.Exists Then
                                 Dim newFilename As String = ""
@@ -545,7 +545,7 @@ Public Class DataBase
                         End If
 
                         ' Same rule for ".single" names.
-                        If ds(False).Contains(".single") Then
+                        If ds.FullFileName(False).Contains(".single") Then
                             Dim fi As New System.IO.FileInfo(ds.OldFullFileName)
                             If fi.Exists Then
                                 Dim newFilename As String = ""

@@ -74,7 +74,7 @@ Public Class DataSets
 
             End If
             ' The file is deleted even when the group has no DataBase.
-            Dim Info As New IO.FileInfo(DataSet(False))
+            Dim Info As New IO.FileInfo(DataSet.FullFileName(False))
             If Info.Exists Then Info.Delete()
         End If
     End Sub

@@ -182,7 +182,7 @@ Public Module ZipScripts
         Dim TempDescription As String = dataset.Description
 
         Dim oldFI As FileInfo
-        oldFI = New FileInfo(dataset.Item(False))
+        oldFI = New FileInfo(dataset.FullFileName(False))
         Dim Folder As String = oldFI.Directory.FullName
 
         If Not oldFI.Exists Then
@@ -195,7 +195,7 @@ Public Module ZipScripts
             dataset.Timestep = TimeStep
             dataset.ConstantTimeStep = False
 
-            dataset.Read(False, dataset.Item(False))
+            dataset.Read(False, dataset.FullFileName(False))
 
             Dim newFileName As String = dataset.ReplaceDatasetCharacters(TempDescription) & ".zip"
             Dim newFullFileName As String = Path.Combine(Folder, newFileName)
@@ -212,7 +212,7 @@ Public Module ZipScripts
 
             dataset.Timestep = TimeStep
             'Reread filename 
-            dataset.Read(False, dataset.Item(False))
+            dataset.Read(False, dataset.FullFileName(False))
 
             dataset.ConstantTimeStep = True
             dataset.Update(True)
@@ -223,12 +223,12 @@ Public Module ZipScripts
 
             dataset.Timestep = TimeStep
             'Reread filename 
-            dataset.Read(False, dataset.Item(False))
+            dataset.Read(False, dataset.FullFileName(False))
 
 
             ' The file on disk is renamed before Update; Replace acts on every "newFS" in the
             ' full path.
-            Rename(dataset.Item(False), dataset.Item(False).Replace("newFS", "single"))
+            Rename(dataset.FullFileName(False), dataset.FullFileName(False).Replace("newFS", "single"))
 
             Dim newFileName As String = dataset.ReplaceDatasetCharacters(TempDescription) & ".single"
             dataset.FileName = newFileName
