@@ -78,7 +78,7 @@ Public Class Engine
                 ' stops the rest.
                 For Each Group As Groupe In DataBase.Groups
                     For Each Item As DataSet In Group.DataSets
-                        Dim deleteII As New FileInfo(Item.FileName)
+                        Dim deleteII As New FileInfo(Item.FullFileName)
                         deleteII.Delete()
                     Next
                 Next

@@ -44,7 +44,7 @@ Public Module ZipScripts
                 Dim TempDescription As String = myDs.Description
 
                 Dim oldFI As FileInfo
-                oldFI = New FileInfo(myDs.FileName)
+                oldFI = New FileInfo(myDs.FullFileName)
                 If Not oldFI.Exists Then
                     Xcount = Xcount + 1
                     myDs.Close()
@@ -57,7 +57,7 @@ Public Module ZipScripts
                 Dim newFileName As String = myDs.ReplaceDatasetCharacters(TempDescription) & ".newFS"
                 Dim newFullFileName As String = Path.Combine(newfolder, newFileName)
 
-                FileCopy(myDs.FileName, newFullFileName)
+                FileCopy(myDs.FullFileName, newFullFileName)
                 oldFI.Delete()
 
                 'updater Sql line
@@ -92,12 +92,12 @@ Public Module ZipScripts
 
                 ' A .zip name whose file is missing falls through and is closed as missing.
                 If myDs.FileName.Contains(".zip") Then
-                    Dim existingFile As New FileInfo(myDs.Item(False))
+                    Dim existingFile As New FileInfo(myDs.FullFileName(False))
                     If existingFile.Exists Then Continue For
                 End If
 
                 Dim oldFI As FileInfo
-                oldFI = New FileInfo(myDs.Item(False))
+                oldFI = New FileInfo(myDs.FullFileName(False))
                 If Not oldFI.Exists Then
                     Xcount = Xcount + 1
                     myDs.Close()
@@ -142,12 +142,12 @@ Public Module ZipScripts
                 Dim TempDescription As String = myDs.Description
 
                 If Not myDs.FileName.Contains(".zip") Then
-                    Dim existingFile As New FileInfo(myDs.Item(False))
+                    Dim existingFile As New FileInfo(myDs.FullFileName(False))
                     If existingFile.Exists Then Continue For
                 End If
 
                 Dim oldFI As FileInfo
-                oldFI = New FileInfo(myDs.Item(False))
+                oldFI = New FileInfo(myDs.FullFileName(False))
                 If Not oldFI.Exists Then
                     Xcount = Xcount + 1
                     myDs.Close()
@@ -268,7 +268,7 @@ Public Module ZipScripts
 
 
                 Dim oldFI As FileInfo
-                oldFI = New FileInfo(myDs.Item(False))
+                oldFI = New FileInfo(myDs.FullFileName(False))
                 If Not oldFI.Exists Then
                     Xcount = Xcount + 1
                     myDs.Update(True)

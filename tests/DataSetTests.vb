@@ -1,0 +1,138 @@
+Imports BraviNo
+
+Public Class GroupAndDataSetTests
+
+    <Fact>
+    Public Sub GroupRenameMovesFolderAndRemoveDeletesItsFiles()
+        Using dir As New TempFolder
+            Dim db = NewDataBaseWithGroup(dir)
+            Dim g = db.Groups.Find("OBS")
+            g.DataSets.Add(OneStationDataSet("Run 1", 1, 2))
+            g.Name = "MEASURES"
+            Assert.False(Directory.Exists(dir.File("OBS")))
+            Assert.True(File.Exists(Path.Combine(dir.Path, "MEASURES", "Run 1.single")))
+            g.Owner = "meteo"
+            Dim reopened = New Engine().Open(dir.File("db.xml"))
+            Assert.Equal("meteo", reopened.Groups.Find("MEASURES").Owner)
+            Assert.Equal(2, reopened.FindSensor("MEASURES;Run 1;Sion;Temperature").Count)
+            db.Groups.Remove(g)
+            Assert.False(Directory.Exists(Path.Combine(dir.Path, "MEASURES")))
+            Assert.Equal(0, New Engine().Open(dir.File("db.xml")).Groups.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DataSetRenameRenamesFileAndRemoveLabelOnlyKeepsIt()
+        Using dir As New TempFolder
+            Dim g = NewDataBaseWithGroup(dir).Groups.Find("OBS")
+            g.DataSets.Add(OneStationDataSet("Run 1", 1, 2))
+            Dim ds = g.DataSets.Find("Run 1")
+            ds.Description = "Run 12:00"
+            Dim renamed = Path.Combine(dir.Path, "OBS", "Run 12.00.single")
+            Assert.True(File.Exists(renamed))
+            Assert.Equal(New Single() {1, 2}, ds.Stations(0).Sensors.Find("Temperature").Values)
+            g.DataSets.RemoveLabelOnly(ds)
+            Assert.True(File.Exists(renamed))
+            Assert.Null(g.DataSets.Find("Run 12:00"))
+            g.DataSets.Add(ds, False)
+            g.DataSets.Remove(ds)
+            Assert.False(File.Exists(renamed))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UpdateSavesChangesAndCloseReloadsFromFile()
+        Using dir As New TempFolder
+            Dim g = NewDataBaseWithGroup(dir).Groups.Find("OBS")
+            g.DataSets.Add(OneStationDataSet("Run 1", 1, 2))
+            Dim ds = g.DataSets.Find("Run 1")
+            ds.Stations(0).Sensors.Find("Temperature").AddOrReplace(New Date(2020, 1, 1, 2, 0, 0), 7)
+            ds.Update(False)
+            ds.Close()
+            Assert.False(ds.IsInMemory)
+            Assert.Equal(New Single() {1, 2, 7}, ds.Stations(0).Sensors.Find("Temperature").Values)
+            Assert.Equal(New Date(2020, 1, 1, 2, 0, 0), ds.LastDate)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ZippedDataSetIsWrittenAsPackageAndReadBack()
+        Using dir As New TempFolder
+            Dim g = NewDataBaseWithGroup(dir).Groups.Find("OBS")
+            Dim ds = OneStationDataSet("Run 1", 4, 5, 6)
+            ds.FileName = "Run 1.zip"
+            g.DataSets.Add(ds)
+            Dim zipFile = Path.Combine(dir.Path, "OBS", "Run 1.zip")
+            Assert.True(File.Exists(zipFile))
+            Using z As New ICSharpCode.SharpZipLib.Zip.ZipFile(zipFile)
+                Assert.NotNull(z.GetEntry("velraro_binary_file.xbin"))
+            End Using
+            Assert.Equal(New Single() {4, 5, 6}, ds.Stations(0).Sensors(0).Values)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LegacyFileMovesToNewFileSystemThenBecomesSingleOnUpdate()
+        Using dir As New TempFolder
+            Dim db = NewDataBaseWithGroup(dir)
+            WriteLegacyDoubleFile(dir.File("zlegacy.xbin"), 0.5, 1.5)
+            Dim ds As New DataSet("Run 1", Now, Now) With {.FileName = "zlegacy.xbin"}
+            db.Groups.Find("OBS").DataSets.Add(ds, False)
+            db.Save()
+            ZipScripts.ConvertFullVelraroToNewFileSystem(dir.File("db.xml"))
+            Assert.False(File.Exists(dir.File("zlegacy.xbin")))
+            Assert.True(File.Exists(Path.Combine(dir.Path, "OBS", "Run 1.newFS")))
+
+            Dim converted = New Engine().Open(dir.File("db.xml")).Groups.Find("OBS").DataSets.Find("Run 1")
+            Assert.Equal(New Single() {0.5, 1.5}, converted.Stations(0).Sensors.Find("Rain").Values)
+            converted.Update(False)
+            Assert.Equal("Run 1.single", converted.FileName)
+            Assert.False(File.Exists(Path.Combine(dir.Path, "OBS", "Run 1.newFS")))
+            converted.Close()
+            Assert.Equal(New Single() {0.5, 1.5}, converted.Stations(0).Sensors(0).Values)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VariableStepVersionIsReadBackWithTheSameValues()
+        Using dir As New TempFolder
+            Dim ds = OneStationDataSet("Run 1", 1, 2, 3)
+            ds.ConstantTimeStep = False
+            ds.WriteBinaryFile(dir.File("old.single"))
+            Dim back As New DataSet
+            back.Read(False, dir.File("old.single"))
+            Dim s = back.Stations(0).Sensors(0)
+            Assert.Equal(New Single() {1, 2, 3}, s.Values)
+            Assert.Equal(New Date(2020, 1, 1), s.FirstTime)
+            Assert.Equal(ds.Stations(0).Sensors(0).Key, s.Key)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DoublePrecisionLegacyFileIsRead()
+        Using dir As New TempFolder
+            WriteLegacyDoubleFile(dir.File("legacy.xbin"), 0.5, 1.5)
+            Dim ds As New DataSet
+            ds.Read(False, dir.File("legacy.xbin"))
+            Dim st = ds.Stations(0)
+            Assert.Equal(482.0F, st.Z)
+            Assert.Equal(New Single() {0.5, 1.5}, st.Sensors.Find("Rain").Values)
+            Assert.Equal(600, st.Sensors(0).TimeStep)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SearchReadsOnlyTheNamedStation()
+        Using dir As New TempFolder
+            Dim g = NewDataBaseWithGroup(dir).Groups.Find("OBS")
+            Dim ds = OneStationDataSet("Run 1", 1, 2)
+            Dim other As New Station("Visp|22", 1, 2, 3)
+            other.Sensors.Add(HourlySensor("Flow", SensorCategoryEnum.Debit, New Date(2020, 1, 1), 8, 9))
+            ds.Stations.Add(other)
+            g.DataSets.Add(ds)
+            ds.Search("Visp", True)
+            Assert.Equal(1, ds.Stations.Count)
+            Assert.Equal(New Single() {8, 9}, ds.Stations(0).Sensors(0).Values)
+        End Using
+    End Sub
+End Class
