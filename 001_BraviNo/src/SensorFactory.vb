@@ -11,14 +11,17 @@ Public Class SensorFactory
                     Case "PrecFromDayAverage"
                         Dim myPrec As New CSPrecFromDayAverage
                         myPrec.SchemaData = SchemaData
+                        Return myPrec
 
                     Case "TempFromDayAverage"
                         Dim myPrec As New CSTempFromDayAverage
                         myPrec.SchemaData = SchemaData
+                        Return myPrec
 
                     Case "PrecFromCumul"
                         Dim myPrec As New CSPrecFromCumul
                         myPrec.SchemaData = SchemaData
+                        Return myPrec
 
                     Case Else
                 End Select
