@@ -202,7 +202,7 @@ Public Class DataBase
         Dim encoded() As String = FullPath.Split(separator.ToCharArray)
         ' Needs exactly three "|"-separated parts; anything else returns Nothing.
         If encoded.GetLength(0) = 3 Then
-            Dim DataSetFullPath As String = encoded(0) + "|" + encoded(1)
+            Dim DataSetFullPath As String = encoded(0) + ";" + encoded(1)
             Dim ds As DataSet = FindDataSet(DataSetFullPath)
             If Not ds Is Nothing Then
                 For Each stat As Station In ds.Stations
