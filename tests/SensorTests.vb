@@ -51,7 +51,8 @@ Public Class SensorTests
         Assert.True(spike.Values(8) < 20)
         Dim ramp = HourlySensor("T", SensorCategoryEnum.None, T0, 0, 3, 0, 3, 0)
         ramp.SmoothByMovingAverage(3)
-        Assert.Equal(2.0F, ramp.Values(1))
+        Assert.Equal(1.0F, ramp.Values(0))
+        Assert.Equal(4.0F / 3, ramp.Values(1), 4)
     End Sub
 
     <Fact>
