@@ -264,7 +264,7 @@ Public Class DataAnalyzer
                     ' for every later date.
                     Ds = myGroup.DataSets.Find(tempDSName & " 01")
                     If Ds IsNot Nothing Then
-                        sta = Ds.Stations.Find(stations)
+                        sta = Ds.Stations.Find(stations)?.Clone
                         If sta IsNot Nothing Then
                             Dim tempString = CreateDSMembers(Ds, sta.Name)
                             If tempString <> "OK" Then
