@@ -1,0 +1,44 @@
+Imports BraviNo
+
+Public Class StochasticTests
+
+    Private Shared Function Reference(ByVal db As DataBase, ByVal first As Date, ByVal hours As Integer) As DataSet
+        Dim ds As New DataSet("Ref", Now, Now)
+        Dim st As New Station("Sion", 0, 0, 0)
+        st.Sensors.Add(HourlySensor("T", SensorCategoryEnum.Temperature, first, Enumerable.Repeat(10.0F, hours).ToArray()))
+        st.Sensors.Add(HourlySensor("P", SensorCategoryEnum.Precipitation, first, Enumerable.Repeat(2.0F, hours).ToArray()))
+        ds.Stations.Add(st)
+        db.Groups.Find("OBS").DataSets.Add(ds)
+        Return ds
+    End Function
+
+    <Fact>
+    Public Sub ScenarioTakesReferenceDaysWithTheStationCorrections()
+        Using dir As New TempFolder
+            Dim db = NewDataBaseWithGroup(dir)
+            Reference(db, New Date(2000, 1, 1), 60 * 24)
+            File.WriteAllLines(dir.File("Sion.txt"), {"date" & vbTab & "p" & vbTab & "t", "01.01.2030" & vbTab & "1.5" & vbTab & "2", "02.01.2030" & vbTab & "1.5" & vbTab & "2"})
+            Dim gen As New StochasticGenerator With {.BD = db, .GrName = "OBS", .DSName = "Ref", .FolderName = dir.Path, .NumCorDays = 3, .NumCorMonth = 1, .NumScenario = 1, .ScenarioName = "Scen",
+                .DateStart = New Date(2030, 1, 1), .DateEnd = New Date(2030, 1, 2), .DateStartRef = New Date(2000, 1, 1), .DateEndRef = New Date(2000, 12, 31)}
+            Assert.Equal("fertig!", gen.Climate_Generetor_Stochastic())
+            Dim st = db.FindDataSet("OBS;1 Scen").Stations(0)
+            Assert.Equal(12.0F, st.Sensors.Find("T").interpolate(New Date(2030, 1, 2, 23, 0, 0)))
+            Assert.Equal(3.0F, st.Sensors.Find("P").interpolate(New Date(2030, 1, 1, 5, 0, 0)))
+            Assert.Equal(10.0F, db.FindDataSet("OBS;Ref").Stations(0).Sensors.Find("T").Values(100))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnnualDatasetsAreYearlySlicesMovedToThisYear()
+        Using dir As New TempFolder
+            Dim db = NewDataBaseWithGroup(dir)
+            Reference(db, New Date(1980, 1, 1), 48)
+            Dim gen As New StochasticGenerator With {.BD = db, .GrName = "OBS", .DSName = "Ref"}
+            Assert.Equal("32 datasets created.", gen.BuildAnnualDatasetsFromReferenceDataset())
+            Dim t = db.FindSensor("OBS;Ref 1980;Sion;T")
+            Assert.Equal(New Date(Now.Year, 1, 1), t.FirstTime)
+            Assert.Equal(48, t.Count)
+            Assert.Equal(34, db.Groups.Find("OBS").DataSets.Count)
+        End Using
+    End Sub
+End Class
