@@ -24,6 +24,7 @@ Public Class Groupes
     ''' gets this DataBase and joins the list.
     ''' </summary>
     Public Sub Add(ByVal Groupe As Groupe, Optional ByVal skipDatabaseSave As Boolean = False)
+        Me.mList.Add(Groupe)
         If Not skipDatabaseSave Then
             ' Must be set before the rename below, because the Name setter builds the old folder
             ' path from DataBase.Path.
@@ -60,7 +61,6 @@ Public Class Groupes
         End If
 
         Groupe.DataBase = Me.mDB
-        Me.mList.Add(Groupe)
     End Sub
     Friend Sub AddInternal(ByVal Groupe As Groupe)
         Groupe.DataBase = Me.mDB
