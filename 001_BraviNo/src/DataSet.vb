@@ -95,7 +95,9 @@ Public Class DataSet
 
 
         If occupyElementIfFree Then
+            If dEl.writing Then Return True
             dEl.writing = True
+            dEl.save("")
             Return False
         Else
             Return dEl.writing
