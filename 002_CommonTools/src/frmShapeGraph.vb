@@ -10,7 +10,7 @@ Public Class frmShapeGraph
         InitializeComponent()
 
         ' AJoutez une initialisation quelconque après l'appel InitializeComponent().
-        Dim serie0 As New SuperSerie(_description, LeftOrRight.LeftAxis, Bottom, Color.Red, Drawing2D.DashStyle.Solid, 1.0, _X, _Y, 0, 1, _units)
+        Dim serie0 As New SuperSerie(_description, LeftOrRight.LeftAxis, TopOrBottom.BottomAxis, Color.Red, Drawing2D.DashStyle.Solid, 1.0, _X, _Y, 0, 1, _units)
         Dim list0 As New List(Of SuperSerie)
         list0.Add(serie0)
 
@@ -33,7 +33,7 @@ Public Class frmShapeGraph
         Dim list0 As New List(Of SuperSerie)
         Dim i As Integer
         For i = 0 To _Xs.Count - 1
-            Dim serie0 As New SuperSerie(_descriptions(i), LeftOrRight.LeftAxis, Bottom, _colors(i), Drawing2D.DashStyle.Solid, 1.0, _Xs(i), _Ys(i), 0, 1, _units(i))
+            Dim serie0 As New SuperSerie(_descriptions(i), LeftOrRight.LeftAxis, TopOrBottom.BottomAxis, _colors(i), Drawing2D.DashStyle.Solid, 1.0, _Xs(i), _Ys(i), 0, 1, _units(i))
 
             list0.Add(serie0)
         Next
