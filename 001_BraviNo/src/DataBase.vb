@@ -292,6 +292,8 @@ Public Class DataBase
             Dim saveTime As DateTime = Date.Now
             File.SetLastWriteTime(velraroFileName, saveTime)
             lastSaveInFile = saveTime
+            ' The header just written is what the timer watches for another instance's save.
+            If velraroFileName = mFileName Then mTimer.Enabled = True
 
         Catch ex As Exception
             ' Failures here are logged to Events and reported through ErrorOnSave instead of a
@@ -654,8 +656,10 @@ Public Class DataBase
                 Dim newXmlFileName As String = mFileName.Replace(".velraro", "_" + String.Format("{0:yyyyMMddHHmm}", Date.Now) + ".xml")
                 readVELRARO(mFileName)
                 saveXml(newXmlFileName)
-                ' Switched only after saveXml returns, so later saves go to the XML file.
+                ' Switched only after saveXml returns, so later saves go to the XML file, which has
+                ' no header for the timer to watch.
                 mFileName = newXmlFileName
+                mTimer.Enabled = False
                 MsgBox("VELRARO Format is now obsolete. It has been transformed to the XML file: " & newXmlFileName)
             End If
 

@@ -1,0 +1,42 @@
+Imports BraviNo
+
+Public Class VelraroTests
+
+    <Fact>
+    Public Sub LegacyVelraroIsReadAndConvertedToADatedXml()
+        Using dir As New TempFolder
+            Dim db = New Engine().NewDataBase(dir.File("old.velraro"))
+            db.Groups.Add(New Groupe("OBS", "hydro", GroupeCategoryEnum.Real))
+            db.Groups.Find("OBS").DataSets.Add(OneStationDataSet("Run 1", 1, 2))
+            db.saveVELRARO(dir.File("old.velraro"), False)
+            Dim opened As DataBase
+            Using New DialogAnswerer("OK")
+                opened = New Engine().Open(dir.File("old.velraro"))
+            End Using
+            Assert.Matches("old_\d{12}\.xml$", opened.FileName)
+            Assert.True(File.Exists(opened.FileName))
+            Assert.True(File.Exists(dir.File("old.velraro")))
+            Assert.Equal(New Single() {1, 2}, opened.FindSensor("OBS;Run 1;Sion;Temperature").Values)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TimerReloadsWhenAnotherInstanceSavedTheCatalogue()
+        Using dir As New TempFolder
+            Dim mine = New Engine().NewDataBase(dir.File("db.velraro"))
+            mine.UpdateDelay = 0.2
+            Dim changes As New List(Of String)
+            AddHandler mine.ChangesOnServer, Sub(user, computer, modified) changes.Add(user)
+            Pump(500)
+            Assert.Empty(changes)
+            Dim other = New Engine().NewDataBase(dir.File("db.velraro"))
+            other.Close()
+            Using New DialogAnswerer("OK")
+                Pump(1500)
+            End Using
+            Assert.Equal({My.User.Name}, changes.ToArray())
+            Assert.Equal("Edition sur le Serveur", mine.Events.First().Text)
+            Assert.EndsWith(".xml", mine.FileName)
+        End Using
+    End Sub
+End Class
