@@ -40,3 +40,33 @@ Public Class VelraroTests
         End Using
     End Sub
 End Class
+
+Public Class RecoverTests
+
+    <Fact>
+    Public Sub RecoverReportsEachReadableDatasetFileOfTheFixedFolder()
+        Dim previous = Environment.CurrentDirectory
+        Using dir As New TempFolder
+            Try
+                Environment.CurrentDirectory = dir.Path
+                ' Here the fixed Windows paths are relative names: files open through the
+                ' backslash-mapped path (x:/BD_XML), while the folder is listed by its literal name.
+                Dim folder = Directory.CreateDirectory(Path.Combine(dir.Path, "x:", "BD_XML")).FullName
+                Directory.CreateDirectory(Path.Combine(dir.Path, "X:"))
+                Process.Start("ln", "-s " & folder & " " & dir.Path & "/x:\\BD_XML").WaitForExit()
+                OneStationDataSet("A", 1).WriteBinaryFile(Path.Combine(folder, "a.single"))
+                OneStationDataSet("B", 1, 2).WriteBinaryFile(Path.Combine(folder, "b.single"))
+                Dim leps = OneStationDataSet("C", 1)
+                leps.Stations(0).Name = "LEPS|1"
+                leps.WriteBinaryFile(Path.Combine(folder, "c.single"))
+                Call New DataBase().RecoverFromBinaryFiles()
+                Dim lines = File.ReadAllLines("X:\BDXML_RECOVER.txt").OrderBy(Function(l) l.Split(vbTab)(2)).ToArray()
+                Assert.Equal(2, lines.Length)
+                Assert.Equal({"a.single", "Sion;"}, {lines(0).Split(vbTab)(2), lines(0).Split(vbTab)(4)})
+                Assert.Equal({"True", "False"}, lines.Select(Function(l) l.Split(vbTab)(0)).OrderByDescending(Function(f) f).ToArray())
+            Finally
+                Environment.CurrentDirectory = previous
+            End Try
+        End Using
+    End Sub
+End Class

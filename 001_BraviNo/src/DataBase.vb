@@ -1040,7 +1040,7 @@ Public Class DataBase
 
             Try
                 Dim ds As New DataSet
-                ds.FileName = fi.Name
+                ds.FileName = fi.FullName
                 ds.Read(False, Nothing)
 
                 ' Datasets whose first station name contains any listed name are left out of the
