@@ -56,6 +56,42 @@ Public Class GroupAndDataSetTests
     End Sub
 
     <Fact>
+    Public Sub SortStationsAddsASortedCopyAndCleanCutsEverySensor()
+        Using dir As New TempFolder
+            Dim db = NewDataBaseWithGroup(dir)
+            Dim g = db.Groups.Find("OBS")
+            Dim ds = OneStationDataSet("Run 1", 1, 2, 3, 4)
+            Dim aarau As New Station("Aarau", 0, 0, 0)
+            aarau.Sensors.Add(HourlySensor("Flow", SensorCategoryEnum.Debit, New Date(2020, 1, 1), 5, 6, 7))
+            ds.Stations.Add(aarau)
+            g.DataSets.Add(ds)
+            ds.SortStations()
+            Dim sorted = New Engine().Open(dir.File("db.xml")).FindDataSet("OBS;Run 1 sorted")
+            Assert.Equal({"Aarau", "Sion"}, sorted.Stations.Cast(Of Station).Select(Function(s) s.Name).ToArray())
+            Assert.Equal("Sion", ds.Stations(0).Name)
+            ds.Clean(New Date(2020, 1, 1, 1, 0, 0), New Date(2020, 1, 1, 2, 0, 0))
+            Assert.Equal(New Single() {2, 3}, ds.Stations(0).Sensors(0).Values)
+            Assert.Equal(New Single() {6, 7}, ds.Stations(1).Sensors(0).Values)
+            Assert.Equal(New Date(2020, 1, 1, 1, 0, 0), ds.FirstDateInDataset())
+            Assert.Equal(New Date(2020, 1, 1, 2, 0, 0), ds.LastDateInDataset())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GroupCategoryIsSavedAndCloneCopiesItsDatasets()
+        Using dir As New TempFolder
+            Dim g = NewDataBaseWithGroup(dir).Groups.Find("OBS")
+            g.DataSets.Add(OneStationDataSet("Run 1", 1, 2))
+            g.Category = GroupeCategoryEnum.Simulated
+            Assert.Equal(GroupeCategoryEnum.Simulated, New Engine().Open(dir.File("db.xml")).Groups.Find("OBS", "hydro", GroupeCategoryEnum.Simulated).Category)
+            Dim copy = g.Clone()
+            Assert.Equal("OBS", copy.Name)
+            Assert.NotSame(g.DataSets.Find("Run 1"), copy.DataSets.Find("Run 1"))
+            Assert.Equal(g.DataSets.Find("Run 1").Key, copy.DataSets.Find("Run 1").Key)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ZippedDataSetIsWrittenAsPackageAndReadBack()
         Using dir As New TempFolder
             Dim g = NewDataBaseWithGroup(dir).Groups.Find("OBS")
