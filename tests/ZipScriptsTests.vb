@@ -46,4 +46,24 @@ Public Class ZipScriptsTests
             Assert.Equal(1.004F, back.Station.DataSet.Version)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ConvertWholeDataBaseRewritesEveryDatasetAtVersion1004()
+        Using dir As New TempFolder
+            Dim db = NewDataBaseWithGroup(dir)
+            db.Groups.Find("OBS").DataSets.Add(OneStationDataSet("Run 1", 1, 2))
+            Dim file = Path.Combine(dir.Path, "OBS", "Run 1.single")
+            Assert.Equal(1.003F, FileVersion(file))
+            ZipScripts.ConvertFullVelraroToConstantTimeStep(db)
+            Assert.Equal(1.004F, FileVersion(file))
+            Assert.Equal(New Single() {1, 2}, New Engine().Open(dir.File("db.xml")).FindSensor("OBS;Run 1;Sion;Temperature").Values)
+        End Using
+    End Sub
+
+    Private Shared Function FileVersion(ByVal file As String) As Single
+        Using br As New BinaryReader(IO.File.OpenRead(file))
+            br.ReadString() : br.ReadString() : br.ReadString() : br.ReadInt64()
+            Return br.ReadSingle()
+        End Using
+    End Function
 End Class
