@@ -8,6 +8,8 @@ out=tests/bin/Release/net48
 dotnet build tests/Tests.vbproj -c Release -nologo -v q || exit 1
 dotnet build stubs/DbManager/DbManager.vbproj -c Release -nologo -v q -o "$out/dbmanager" || exit 1
 dotnet build stubs/zip/zip.vbproj -c Release -nologo -v q -o "$out" || exit 1
+dotnet build stubs/gunzip/gunzip.vbproj -c Release -nologo -v q -o "$out/gunzip-stub" || exit 1
+mv -f "$out/gunzip-stub/gunzip.exe" "$out/gunzip-stub/gunzip"
 for example in examples/BraviNoExample/BraviNoExample.vbproj examples/ChartExample/ChartExample.vbproj; do
   dotnet build "$example" -c Release -nologo -v q || exit 1
 done

@@ -70,12 +70,14 @@ Public Class ExportUtilsTests
             Assert.StartsWith("Erreur", ExportUtils.ExtractTGZ(dir.File("data.txt"), dir.File("out")))
 
             Directory.CreateDirectory(dir.File("gz"))
-            For Each name In {"one"}
+            For Each name In {"one", "two"}
                 File.WriteAllText(Path.Combine(dir.Path, "gz", name & ".txt"), name)
                 Process.Start("gzip", Path.Combine(dir.Path, "gz", name & ".txt")).WaitForExit()
             Next
             ExportUtils.UnZipFile("/bin/", Path.Combine(dir.Path, "gz", "one.txt.gz"))
             Assert.Equal("one", File.ReadAllText(Path.Combine(dir.Path, "gz", "one.txt")))
+            ExportUtils.UnZipPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "gunzip-stub") & "/", Path.Combine(dir.Path, "gz"))
+            Assert.Equal("two", File.ReadAllText(Path.Combine(dir.Path, "gz", "two.txt")))
 
             Directory.CreateDirectory(dir.File("zips"))
             Dim fz As New FastZip
