@@ -98,6 +98,13 @@ Public Class SqlCatalogueTests
                 g.DataSets.Remove(db.FindDataSet("OBS;Run 2"))
                 Assert.Null(Record(db, "OBS", "Run 2"))
                 Assert.False(File.Exists(Path.Combine(dir.Path, "OBS", "Run 2.single")))
+
+                Dim fake As New DataSet
+                fake.sql_updateToFakeDataset(db.Description, "OBS", "Run 3", db.FileName)
+                fake.sql_insertOrUpdateInfo(False)
+                Assert.NotNull(Record(db, "OBS", "Run 3"))
+                Assert.True(fake.sql_deleteDatasetElement())
+                Assert.Null(Record(db, "OBS", "Run 3"))
             End Using
         End Using
     End Sub
