@@ -106,9 +106,10 @@ Public Class MeasuredSensor
     End Sub
 
     ''' <summary>
-    ''' Reads the header; files of version 1.002 or older hold no key. Returns the number of values.
+    ''' Reads the header, then the values in single or double precision; files of version 1.002 or
+    ''' older hold no key.
     ''' </summary>
-    Private Function ReadHeader(ByRef BR As BinaryReader, ByVal WithKey As Boolean) As Integer
+    Private Sub ReadRecord(ByRef BR As BinaryReader, ByVal WithKey As Boolean, ByVal AsDouble As Boolean)
         Description = BR.ReadString
         Category = BR.ReadInt32
         Unit = BR.ReadInt32
@@ -116,16 +117,16 @@ Public Class MeasuredSensor
         If WithKey Then Key = BR.ReadString
         FirstTime = Date.FromBinary(BR.ReadInt64)
         TimeStep = BR.ReadInt32
-        Return BR.ReadInt32
-    End Function
+        Dim n As Integer = BR.ReadInt32
+        init(n)
+        For i As Integer = 0 To n - 1
+            Values(i) = If(AsDouble, CSng(BR.ReadDouble), BR.ReadSingle)
+        Next
+    End Sub
 
     ''' <summary>Single-precision record of version 1.004 on, as Write makes it.</summary>
     Public Sub Read(ByRef BR As BinaryReader)
-        Dim n As Integer = ReadHeader(BR, True)
-        init(n)
-        For i As Integer = 0 To n - 1
-            Values(i) = BR.ReadSingle
-        Next
+        ReadRecord(BR, True, False)
     End Sub
 
     ''' <summary>
@@ -133,21 +134,13 @@ Public Class MeasuredSensor
     ''' that step.
     ''' </summary>
     Public Overrides Sub ReadFromSingle(ByRef BR As BinaryReader, ByVal Version As Single, Optional ByVal TimeStep As Integer = 0)
-        Dim n As Integer = ReadHeader(BR, Version > 1.002)
-        init(n)
-        For i As Integer = 0 To n - 1
-            Values(i) = BR.ReadSingle
-        Next
+        ReadRecord(BR, Version > 1.002, False)
         Resample(TimeStep)
     End Sub
 
     ''' <summary>The same record with its values in double precision.</summary>
     Public Overrides Sub ReadFromDouble(ByRef BR As BinaryReader, ByVal Version As Single, Optional ByVal TimeStep As Integer = 0)
-        Dim n As Integer = ReadHeader(BR, Version > 1.002)
-        init(n)
-        For i As Integer = 0 To n - 1
-            Values(i) = CSng(BR.ReadDouble)
-        Next
+        ReadRecord(BR, Version > 1.002, True)
         Resample(TimeStep)
     End Sub
 
