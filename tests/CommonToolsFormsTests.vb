@@ -49,6 +49,7 @@ Public Class CommonToolsFormsTests
 
             Find(Of Button)(frm, "btnCopy").PerformClick()
             Dim expected = "Date" & vbTab & "A" & vbTab & "B" & vbTab & vbCrLf &
+                T0 & vbTab & "1" & vbTab & vbTab & vbCrLf &
                 T0.AddHours(1) & vbTab & "2" & vbTab & "5" & vbTab & vbCrLf &
                 T0.AddHours(2) & vbTab & "3" & vbTab & "6" & vbTab & vbCrLf
             Assert.Equal(expected, Clipboard.GetText())

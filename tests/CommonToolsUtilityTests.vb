@@ -13,12 +13,20 @@ Public Class ExportUtilsTests
                 Dim ftp = "ftp://127.0.0.1:" & server.Port
                 ExportUtils.uploadFileToFTP(src.File("a.csv"), ftp & "/single.csv", "user", "secret", False, 10000)
                 Assert.Equal("1;2", File.ReadAllText(root.File("single.csv")))
-                ExportUtils.pathSeparator = "/"
-                ExportUtils.uploadAllFilesToFTP(src.Path, ftp, "user", "secret", 10000)
+                Dim fresh = AppDomain.CreateDomain("fresh", Nothing, AppDomain.CurrentDomain.SetupInformation)
+                fresh.SetData("upload", {src.Path, ftp})
+                fresh.DoCallBack(AddressOf UploadFolderWithTheStartingSeparator)
+                AppDomain.Unload(fresh)
                 Assert.Equal("3;4", File.ReadAllText(root.File("b.csv")))
                 Assert.Throws(Of Net.WebException)(Sub() ExportUtils.uploadFileToFTP(src.File("a.csv"), ftp & "/x.csv", "user", "wrong", False, 10000))
             End Using
         End Using
+    End Sub
+
+    ''' <summary>Runs in a new application domain, where pathSeparator has its starting value.</summary>
+    Private Shared Sub UploadFolderWithTheStartingSeparator()
+        Dim args = CType(AppDomain.CurrentDomain.GetData("upload"), String())
+        ExportUtils.uploadAllFilesToFTP(args(0), args(1), "user", "secret", 10000)
     End Sub
 
     <Fact>
@@ -218,6 +226,26 @@ Public Class GeoAndSettingsTests
         moving.EvaluateSuspensionCriteria(0.25F, 0.5F)
         Assert.True(moving.isSuspension)
         Assert.Equal(0.35F, moving.ThetaCr)
+    End Sub
+
+    <Fact>
+    Public Sub SunAnglesAreTheArcsTheirCommentsName()
+        Dim deg = 180 / Math.PI
+        Dim lat = CSng(46.951 / deg)
+        Dim bern As New Date(2020, 3, 20, 13, 0, 0)
+        Dim day = GeoFunction.Calcul_Jour_Julien(bern, 20, 3, 2020, 13, 0, 0)
+        Dim dec = GeoFunction.Declinaison(day)
+        Dim hour = GeoFunction.HourAngle(bern, day, GeoFunction.Ascension_droite(day), 7.439F, 20, 3, 2020, 13, 0, 0)
+        Dim height = GeoFunction.SunHeight(lat, dec, hour)
+        Assert.InRange(height * deg, 42.5, 43.5)
+        Assert.InRange(GeoFunction.Azimuth(dec, hour, height, lat) * deg, 185, 191)
+        Dim june = New Date(2020, 6, 20, 12, 0, 0)
+        Assert.InRange(GeoFunction.Declinaison(GeoFunction.Calcul_Jour_Julien(june, 20, 6, 2020, 12, 0, 0)) * deg, 23.4, 23.47)
+        Assert.InRange(GeoFunction.Declinaison_Simplified(172) * deg, 23.4, 23.47)
+        Assert.InRange(GeoFunction.Declinaison_Simplified(355) * deg, -23.47, -23.4)
+        Assert.InRange(GeoFunction.SunHeight_Simplified(lat, 0, 0) * deg, 43.0, 43.1)
+        Assert.InRange(GeoFunction.Azimuth_Simplified(0, CSng(30 / deg), 0) * deg, 29.99, 30.01)
+        Assert.InRange(GeoFunction.IncidenceAngle(0, 0, 0, CSng(30 / deg)) * deg, 59.99, 60.01)
     End Sub
 
     <Fact>

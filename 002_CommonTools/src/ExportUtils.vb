@@ -9,10 +9,11 @@ Imports ICSharpCode.SharpZipLib.Zip
 Public Module ExportUtils
 
     ''' <summary>
-    ''' Shared module state. copyFilesFolder2Folder overwrites it, so a later
-    ''' uploadAllFilesToFTP splits paths on whichever separator the last copy detected.
+    ''' Shared module state, starting as this machine's separator. copyFilesFolder2Folder
+    ''' overwrites it, so a later uploadAllFilesToFTP splits paths on whichever separator the
+    ''' last copy detected.
     ''' </summary>
-    Public Property pathSeparator As String = "\"
+    Public Property pathSeparator As String = Path.DirectorySeparatorChar
 
     ''' <summary>
     ''' Uploads all files in a directory to an FTP path

@@ -239,7 +239,7 @@ Public Module GeoFunction
 
         Obliquite_ecliptique = 23.439F - 0.00000036F * Jour_nouveau
 
-        DSOLAvant = singleSIN(singleSIN(Obliquite_ecliptique * singlePI / 180) * singleSIN(Longitude_vraie_soleil * singlePI / 180))
+        DSOLAvant = singleASIN(singleSIN(Obliquite_ecliptique * singlePI / 180) * singleSIN(Longitude_vraie_soleil * singlePI / 180))
         DSOLAvant = DSOLAvant
         Return DSOLAvant
     End Function
@@ -300,7 +300,7 @@ Public Module GeoFunction
     Public Function Declinaison_Simplified(DayNumber As Integer) As Single
         Dim B As Single = (0.985F * DayNumber - 80) * 2 * singlePI / 360
         Dim C As Single = 0.398F * singleSIN(B)
-        Return singleSIN(C)
+        Return singleASIN(C)
     End Function
 
 
@@ -315,7 +315,7 @@ Public Module GeoFunction
     Public Function SunHeight_Simplified(Lat As Single, Dec As Single, HourAngle As Single) As Single
         ' Latitude de la station considérée entre -pi/2 et pi/2
         Dim A As Single = singleSIN(Lat) * singleSIN(Dec) + singleCOS(Lat) * singleCOS(Dec) * singleCOS(HourAngle)
-        Return singleSIN(A)
+        Return singleASIN(A)
     End Function
 
     ''' <summary>
@@ -327,11 +327,11 @@ Public Module GeoFunction
     ''' <returns>Position du soleil sur une ligne de latitude</returns>
     Public Function Azimuth_Simplified(Dec As Single, HourAngle As Single, SunHeight As Single) As Single
         Dim B As Single = singleCOS(Dec) * singleSIN(HourAngle) / singleCOS(SunHeight)
-        Return singleSIN(B)
+        Return singleASIN(B)
     End Function
 
     Public Function SunHeight(Lat As Single, Dec As Single, HourAngle As Single) As Single
-        Dim Sheight As Single = singleSIN(singleSIN(Dec) * singleSIN(Lat) - singleCOS(Dec) * singleCOS(Lat) * singleCOS(HourAngle))
+        Dim Sheight As Single = singleASIN(singleSIN(Dec) * singleSIN(Lat) - singleCOS(Dec) * singleCOS(Lat) * singleCOS(HourAngle))
         Return Sheight
     End Function
 
@@ -340,7 +340,7 @@ Public Module GeoFunction
 
         'Pour chaque ligne de latitude, on a une position du soleil (azimuth) qui est déterminée à partir du calcul suivant : 
         Phi = Lat
-        Bet = singleCOS((singleSIN(Dec) - singleSIN(Phi) * singleSIN(SunHeight)) / (singleCOS(Phi) * singleCOS(SunHeight))) * 180 / singlePI
+        Bet = singleACOS((singleSIN(Dec) - singleSIN(Phi) * singleSIN(SunHeight)) / (singleCOS(Phi) * singleCOS(SunHeight))) * 180 / singlePI
         Dim A As Single
         A = singleCOS(Dec) * singleSIN(HourAngle) / singleCOS(SunHeight)
         ' Valeur strictement décroissante en degré en fonction de l'heure de la journée
@@ -365,7 +365,7 @@ Public Module GeoFunction
         ' A  = sin(I) * cos(SH) * cos(E-A) + cos(I) * sin(SH)
         Dim Icoeff As Single = singleSIN(Inclination) * singleCOS(SunHeight) * singleCOS(Exposure - Azimuth) + singleCOS(Inclination) * singleSIN(SunHeight)
         'Calculer l'angle entre le soleil et le panel
-        Dim AngleIncidence As Single = singleCOS(Icoeff)
+        Dim AngleIncidence As Single = singleACOS(Icoeff)
         If (SunHeight < 0) Then 'theta = 90°
             AngleIncidence = singlePI / 2
         End If

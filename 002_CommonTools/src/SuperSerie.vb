@@ -173,9 +173,8 @@ Class singleAxis
             ' Stopping at the first date past MaxDate is correct only when _X is in ascending
             ' order.
             If _X(i) > MaxDate Then Exit For
-            ' The test is strict here but not at the upper end, so a point on MinDate is dropped
-            ' and a point on MaxDate is kept.
-            If _X(i) > MinDate Then
+            ' Both ends of the shown range are kept.
+            If _X(i) >= MinDate Then
                 listX.Add(_X(i))
                 listY.Add(_Y(i))
             End If

@@ -15,6 +15,9 @@ Namespace GlobalVariables
             ' Inputs outside -1..1 give NaN.
             Return Math.Acos(rad)
         End Function
+        Public Function singleASIN(ByVal val As Single) As Single
+            Return Math.Asin(val)
+        End Function
         Public Function singleSIN(ByVal rad As Single) As Single
             Return Math.Sin(rad)
         End Function
