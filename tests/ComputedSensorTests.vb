@@ -17,7 +17,7 @@ Public Class ComputedSensorTests
         Dim db = NewDataBaseWithGroup(dir)
         Dim ds As New DataSet("Run 1", Now, Now)
         Dim sion As New Station("Sion", 0, 0, 0)
-        sion.Sensors.Add(HourlySensor("Cumul", SensorCategoryEnum.Precipitation, New Date(2020, 1, 1), 0, 2, 5, 5))
+        sion.Sensors.Add(HourlySensor("Cumul", SensorCategoryEnum.Precipitation, New Date(2020, 1, 1), 0, 2, 5, 5, 1, 4))
         sion.Sensors.Add(Daily("DayMean", 10, 12))
         sion.Sensors.Add(Daily("Tmin", 4, 4))
         sion.Sensors.Add(Daily("Tmax", 14, 14))
@@ -47,7 +47,7 @@ Public Class ComputedSensorTests
             Dim sion = SavedAndReloaded(dir)
             Dim rate = sion.Sensors.Find("Rate")
             Assert.IsType(Of CSPrecFromCumul)(rate)
-            Assert.Equal(New Single() {0, 2, 3, 0}, rate.PointsForBindingList().Select(Function(p) p.Value).ToArray())
+            Assert.Equal(New Single() {0, 2, 3, 0, 1, 3}, rate.PointsForBindingList().Select(Function(p) p.Value).ToArray())
 
             Dim avg = sion.Sensors.Find("TAvg")
             avg.PointsForBindingList()
@@ -67,5 +67,38 @@ Public Class ComputedSensorTests
             Assert.Equal(0.0F, points(30).Value)
             Assert.Equal(New Date(2020, 1, 1), points(0).Time)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub GaugeInMetresGivesMillimetres()
+        Dim metres = HourlySensor("Cumul", SensorCategoryEnum.Precipitation, New Date(2020, 1, 1), 0, 0.002, 0.005)
+        metres.Unit = SensorUnitEnum.Metres
+        Dim rate As New CSPrecFromCumul With {.CumulativePrecSensor = metres}
+        rate.Compute()
+        Assert.Equal(New Single() {0, 2, 3}, rate.Values.Select(Function(v) CSng(Math.Round(v, 4))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub HourlyShareOfADayAddsUpToItsTotalWithTenMinuteOrHourlyReferences()
+        For Each stepSeconds In {600, 3600}
+            Dim day = Daily("DayRain", 24)
+            Dim sion As New Station("Sion", 0, 0, 0)
+            sion.Sensors.Add(day)
+            Dim refs As New List(Of Sensor)
+            For Each name In {"Visp", "Brig"}
+                Dim samples = Enumerable.Repeat(1.0F, 86400 \ stepSeconds + 1).ToArray()
+                samples(0) = 0
+                samples(samples.Length - 1) = 0
+                Dim r = HourlySensor("R", SensorCategoryEnum.Precipitation, New Date(2020, 1, 1), samples)
+                r.TimeStep = stepSeconds
+                Dim st As New Station(name, 10, 10, 0)
+                st.Sensors.Add(r)
+                refs.Add(r)
+            Next
+            Dim hourly As New CSPrecFromDayAverage With {.SensorJour = day, .SensorRef1 = refs(0), .SensorRef2 = refs(1)}
+            hourly.Compute()
+            Assert.Equal(24, hourly.Count)
+            Assert.Equal(24.0F, hourly.Values.Sum(), 3)
+        Next
     End Sub
 End Class

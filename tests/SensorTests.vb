@@ -23,6 +23,8 @@ Public Class SensorTests
         Assert.Equal(10.0F, s.MeanValue(T0, T0.AddHours(1)))
         Assert.Equal(20.0F, s.MinValue(T0.AddHours(1), T0.AddHours(2)))
         Assert.Equal(25.0F, s.MaxValue(T0, T0.AddMinutes(90)))
+        Assert.Equal(15.0F, HourlySensor("R", SensorCategoryEnum.None, T0, 10, 20, 30, 40).MinValue(T0.AddMinutes(30), T0.AddMinutes(150)))
+        Assert.Equal(55.0F, HourlySensor("F", SensorCategoryEnum.None, T0, 60, 50, 40, 30).MaxValue(T0.AddMinutes(30), T0.AddMinutes(150)))
         Assert.Equal(2.0F, HourlySensor("E", SensorCategoryEnum.None, T0, 1, 5, 6, 2, 7).CountEvents(5))
     End Sub
 
@@ -43,9 +45,12 @@ Public Class SensorTests
 
     <Fact>
     Public Sub BadValuesAndSmoothing()
-        Dim s = HourlySensor("T", SensorCategoryEnum.None, T0, 1, -9999, 3, -9999)
+        Dim s = HourlySensor("T", SensorCategoryEnum.None, T0, 1, -9999, -9999, 4)
         s.CleanBadValues("-9999/NaN")
-        Assert.Equal(New Single() {1, 1, 3, 3}, s.Values)
+        Assert.Equal(New Single() {1, 1, 1, 4}, s.Values)
+        Dim badFirst = HourlySensor("T", SensorCategoryEnum.None, T0, -9999, 2, 3)
+        badFirst.CleanBadValues("-9999")
+        Assert.Equal(New Single() {-9999, 2, 3}, badFirst.Values)
         Dim spike = HourlySensor("T", SensorCategoryEnum.None, T0, 1, 1, 1, 1, 1, 1, 1, 1, 90, 1, 1, 1, 1, 1, 1, 1, 1)
         spike.CorrectBadValuesBySmoothByMoving(7)
         Assert.True(spike.Values(8) < 20)
@@ -59,8 +64,11 @@ Public Class SensorTests
     Public Sub ChangeOfTimeStepResamples()
         Dim s = HourlySensor("T", SensorCategoryEnum.None, T0, 0, 10, 20)
         s.ModifySensorWithOtherConstantTimeStep(T0, 1800)
-        Assert.Equal(New Single() {0, 5, 10, 15}, s.Values)
+        Assert.Equal(New Single() {0, 5, 10, 15, 20}, s.Values)
         Assert.Equal(1800, s.TimeStep)
+        s.ModifySensorWithOtherConstantTimeStep(T0.AddMinutes(30), 3600)
+        Assert.Equal(New Single() {5, 15}, s.Values)
+        Assert.Equal(T0.AddMinutes(30), s.FirstTime)
         Dim points As New List(Of Point) From {New Point(T0, 1), New Point(T0.AddMinutes(10), 2), New Point(T0.AddMinutes(30), 4)}
         Assert.Equal(600, s.DefineTimeStep(points))
         s.FillSensorConstantTimeStep(points, 600)

@@ -22,6 +22,8 @@ Public Class StochasticTests
                 .DateStart = New Date(2030, 1, 1), .DateEnd = New Date(2030, 1, 2), .DateStartRef = New Date(2000, 1, 1), .DateEndRef = New Date(2000, 12, 31)}
             Assert.Equal("fertig!", gen.Climate_Generetor_Stochastic())
             Dim st = db.FindDataSet("OBS;1 Scen").Stations(0)
+            Assert.Equal(New Date(2030, 1, 1), st.Sensors.Find("T").FirstTime)
+            Assert.Equal(48, st.Sensors.Find("P").Count)
             Assert.Equal(12.0F, st.Sensors.Find("T").interpolate(New Date(2030, 1, 2, 23, 0, 0)))
             Assert.Equal(3.0F, st.Sensors.Find("P").interpolate(New Date(2030, 1, 1, 5, 0, 0)))
             Assert.Equal(10.0F, db.FindDataSet("OBS;Ref").Stations(0).Sensors.Find("T").Values(100))
@@ -34,7 +36,7 @@ Public Class StochasticTests
             Dim db = NewDataBaseWithGroup(dir)
             Reference(db, New Date(1980, 1, 1), 48)
             Dim gen As New StochasticGenerator With {.BD = db, .GrName = "OBS", .DSName = "Ref"}
-            Assert.Equal("32 datasets created.", gen.BuildAnnualDatasetsFromReferenceDataset())
+            Assert.Equal("33 datasets created.", gen.BuildAnnualDatasetsFromReferenceDataset())
             Dim t = db.FindSensor("OBS;Ref 1980;Sion;T")
             Assert.Equal(New Date(Now.Year, 1, 1), t.FirstTime)
             Assert.Equal(48, t.Count)

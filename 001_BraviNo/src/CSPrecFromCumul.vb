@@ -165,7 +165,8 @@ Public Class CSPrecFromCumul
 
             ' When the cumulative goes down to 0, we consider the sensor has been reinitialized
             If (precCumul2 < precCumul1) Then
-                precInt = (precCumul2 / coefToMm) / ((t2 - t1).TotalHours)
+                precInt = (precCumul2 * coefToMm) / ((t2 - t1).TotalHours)
+                Values(i) = precInt
 
                 ' a certain rate which a timestep and at the most, no rain, when the cumul is reinit
                 If (precInt > 5 Or precInt < 0) Then
@@ -175,7 +176,7 @@ Public Class CSPrecFromCumul
 
             Else
                 ' Specific case : add only prec between t1 and t2
-                precInt = ((precCumul2 - precCumul1) / coefToMm) / ((t2 - t1).TotalHours)
+                precInt = ((precCumul2 - precCumul1) * coefToMm) / ((t2 - t1).TotalHours)
                 Values(i) = precInt
 
                 ' a certain rate which a timestep and at the most, no rain, 

@@ -357,6 +357,9 @@ Public Class CSPrecFromDayAverage
                                         SpH += pon1 * XRef1.Values(datelocal, SensorInterpolationModeEnum.Linear) + _
                                                             pon2 * XRef2.Values(datelocal, SensorInterpolationModeEnum.Linear)
                                     Next i
+                                    ' Six 10-minute samples make one hour, as each hour below takes
+                                    ' the references' hourly mean.
+                                    SpH /= 6
 
                                     ' Parcour des pluvio disponible pour prendre la moyenne de la somme entre 2 extremes
                                     For iH As Integer = 0 To 23 'pas de 60 min

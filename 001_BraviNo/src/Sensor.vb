@@ -427,7 +427,7 @@ Public MustInherit Class Sensor
             ' The interpolated values at both ends are included, so an end that falls between
             ' samples also counts toward the minimum.
             Dim minOfIntervals As Single = Values(DateStart, SensorInterpolationModeEnum.Linear)
-            Dim i0 As Integer = indexlow(DateStart)
+            Dim i0 As Integer = indexhigh(DateStart)
             Dim i1 As Integer = indexlow(DateEnd)
             For i As Integer = i0 To i1
                 If Values(i) < minOfIntervals Then minOfIntervals = Values(i)
@@ -442,7 +442,7 @@ Public MustInherit Class Sensor
             If mValues.Count = 0 Then Return 0
             If mValues.Count = 1 Then Return mValues(0)
             Dim maxOfIntervals As Single = Values(DateStart, SensorInterpolationModeEnum.Linear)
-            Dim i0 As Integer = indexlow(DateStart)
+            Dim i0 As Integer = indexhigh(DateStart)
             Dim i1 As Integer = indexlow(DateEnd)
             For i As Integer = i0 To i1
                 If Values(i) > maxOfIntervals Then maxOfIntervals = Values(i)
@@ -543,8 +543,9 @@ Public MustInherit Class Sensor
         Dim arrayOfStrBadValues() As String = Split(BadValues, "/")
         If mValues Is Nothing Then Exit Sub
 
-        ' A matching value is replaced by the value just before it.
-        For i As Integer = mValues.Count - 1 To 0 Step -1
+        ' A matching value is replaced by the value just before it, already cleaned. The first
+        ' value has none before it.
+        For i As Integer = 1 To mValues.Count - 1
             ' A series with only one value is left as it is.
             If mValues.Length <= 1 Then Exit Sub
             Dim v As Single = mValues(i)
@@ -586,9 +587,9 @@ Public MustInherit Class Sensor
     'This method uses to calibrate to match with antoher time step
     Public Sub ModifySensorWithOtherConstantTimeStep(ByVal NewFirstTime As DateTime, ByVal NewTimeStep As Integer)
 
-        ' The count is the whole steps from NewFirstTime to LastTime, rounded. With 10 h and an
-        ' 1800 s step, that gives 20 values.
-        Dim numberNewVals As Integer = LastTime.Subtract(NewFirstTime).TotalSeconds / NewTimeStep
+        ' The count is every step from NewFirstTime up to LastTime. With 10 h and an 1800 s step,
+        ' that gives 21 values.
+        Dim numberNewVals As Integer = Math.Floor(LastTime.Subtract(NewFirstTime).TotalSeconds / NewTimeStep) + 1
         Dim value(numberNewVals - 1) As Single
         For i As Integer = 0 To numberNewVals - 1
             value(i) = Values(NewFirstTime.AddSeconds(i * NewTimeStep))
@@ -598,6 +599,7 @@ Public MustInherit Class Sensor
         init(0)
         Values = value
         TimeStep = NewTimeStep
+        FirstTime = NewFirstTime
     End Sub
 
     'This function uses to define the timeStep from List of points

@@ -23,6 +23,11 @@ Public Class SensorFactory
                         myPrec.SchemaData = SchemaData
                         Return myPrec
 
+                    Case "TempFromDayMinMax"
+                        Dim myTemp As New CSTempfromDayMinMax
+                        myTemp.SchemaData = SchemaData
+                        Return myTemp
+
                     Case Else
                 End Select
             Case Else

@@ -167,6 +167,7 @@ Public Class StochasticGenerator
                 For Each Station As Station In DS.Stations
                     For Each sen As Sensor In Station.Sensors
                         sen.Clear()
+                        sen.FirstTime = _DateStart
                     Next
                 Next
 
@@ -370,7 +371,7 @@ Public Class StochasticGenerator
             DS.Update(True)
         Next y
 
-        Return (EndYear - StartYear).ToString & " datasets created."
+        Return (EndYear - StartYear + 1).ToString & " datasets created."
 
     End Function
 
