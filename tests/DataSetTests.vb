@@ -22,6 +22,25 @@ Public Class GroupAndDataSetTests
     End Sub
 
     <Fact>
+    Public Sub GroupOfAnExistingNameGetsItsOwnFolderAndRenameMovesOnlyTheGroupFolder()
+        Using dir As New TempFolder
+            Dim home = Directory.CreateDirectory(dir.File("data")).FullName
+            Dim db = New Engine().NewDataBase(Path.Combine(home, "db.xml"))
+            db.Groups.Add(New Groupe("data", "hydro", GroupeCategoryEnum.Real))
+            Dim first = db.Groups.Find("data")
+            first.DataSets.Add(OneStationDataSet("Run 1", 1, 2))
+            Dim second As New Groupe("data", "hydro", GroupeCategoryEnum.Real)
+            db.Groups.Add(second)
+            Assert.StartsWith("data - ", second.Name)
+            Assert.True(Directory.Exists(Path.Combine(home, second.Name)))
+            Assert.True(File.Exists(Path.Combine(home, "data", "Run 1.single")))
+            first.Name = "obs"
+            Assert.True(File.Exists(Path.Combine(home, "obs", "Run 1.single")))
+            Assert.Equal(2, New Engine().Open(Path.Combine(home, "db.xml")).FindSensor("obs;Run 1;Sion;Temperature").Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DataSetRenameRenamesFileAndRemoveLabelOnlyKeepsIt()
         Using dir As New TempFolder
             Dim g = NewDataBaseWithGroup(dir).Groups.Find("OBS")
@@ -80,7 +99,8 @@ Public Class GroupAndDataSetTests
     <Fact>
     Public Sub GroupCategoryIsSavedAndCloneCopiesItsDatasets()
         Using dir As New TempFolder
-            Dim g = NewDataBaseWithGroup(dir).Groups.Find("OBS")
+            Dim db = NewDataBaseWithGroup(dir)
+            Dim g = db.Groups.Find("OBS")
             g.DataSets.Add(OneStationDataSet("Run 1", 1, 2))
             g.Category = GroupeCategoryEnum.Simulated
             Assert.Equal(GroupeCategoryEnum.Simulated, New Engine().Open(dir.File("db.xml")).Groups.Find("OBS", "hydro", GroupeCategoryEnum.Simulated).Category)
@@ -88,6 +108,7 @@ Public Class GroupAndDataSetTests
             Assert.Equal("OBS", copy.Name)
             Assert.NotSame(g.DataSets.Find("Run 1"), copy.DataSets.Find("Run 1"))
             Assert.Equal(g.DataSets.Find("Run 1").Key, copy.DataSets.Find("Run 1").Key)
+            Assert.Equal(g.DataSets.Find("Run 1").Key, db.Clone().FindDataSet("OBS;Run 1").Key)
         End Using
     End Sub
 
@@ -96,14 +117,15 @@ Public Class GroupAndDataSetTests
         Using dir As New TempFolder
             Dim g = NewDataBaseWithGroup(dir).Groups.Find("OBS")
             Dim ds = OneStationDataSet("Run 1", 4, 5, 6)
-            ds.FileName = "Run 1.zip"
+            ds.FileName = "Run 1.single.zip"
             g.DataSets.Add(ds)
-            Dim zipFile = Path.Combine(dir.Path, "OBS", "Run 1.zip")
+            ds.Description = "Run 2"
+            Dim zipFile = Path.Combine(dir.Path, "OBS", "Run 2.single.zip")
             Assert.True(File.Exists(zipFile))
             Using z As New ICSharpCode.SharpZipLib.Zip.ZipFile(zipFile)
                 Assert.NotNull(z.GetEntry("velraro_binary_file.xbin"))
             End Using
-            Assert.Equal(New Single() {4, 5, 6}, ds.Stations(0).Sensors(0).Values)
+            Assert.Equal(New Single() {4, 5, 6}, New Engine().Open(dir.File("db.xml")).FindSensor("OBS;Run 2;Sion;Temperature").Values)
         End Using
     End Sub
 
@@ -165,6 +187,7 @@ Public Class GroupAndDataSetTests
             Dim other As New Station("Visp|22", 1, 2, 3)
             other.Sensors.Add(HourlySensor("Flow", SensorCategoryEnum.Debit, New Date(2020, 1, 1), 8, 9))
             ds.Stations.Add(other)
+            ds.FileName = "Run 1.zip"
             g.DataSets.Add(ds)
             ds.Search("Visp", True)
             Assert.Equal(1, ds.Stations.Count)

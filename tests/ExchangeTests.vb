@@ -8,6 +8,7 @@ Public Class ExchangeTests
         visp.Sensors.Add(HourlySensor("Flow", SensorCategoryEnum.Debit, New Date(2020, 1, 1, 1, 0, 0), 5, 6))
         Dim rain As New CSPrecFromCumul With {.Description = "Rain rate"}
         visp.Sensors.Add(rain)
+        visp.Sensors.Add(New CSTempfromDayMinMax With {.Description = "T range"})
         ds.Stations.Add(visp)
         Return ds
     End Function
@@ -15,7 +16,8 @@ Public Class ExchangeTests
     <Fact>
     Public Sub TextSchemaAndValuesRebuildTheDataSet()
         Using dir As New TempFolder
-            Dim source = TwoStationDataSet()
+            NewDataBaseWithGroup(dir).Groups.Find("OBS").DataSets.Add(TwoStationDataSet())
+            Dim source = New Engine().Open(dir.File("db.xml")).FindDataSet("OBS;Run 1")
             source.ExportSchema(dir.File("schema.txt"))
             source.ExportToText(dir.File("values.txt"))
             Dim target As New DataSet
@@ -24,6 +26,7 @@ Public Class ExchangeTests
             Dim visp = target.Stations.Find("Visp")
             Assert.Equal(650.0F, visp.Z)
             Assert.IsType(Of CSPrecFromCumul)(visp.Sensors.Find("Rain rate"))
+            Assert.IsType(Of CSTempfromDayMinMax)(visp.Sensors.Find("T range"))
             Assert.Equal(New Single() {5, 6}, visp.Sensors.Find("Flow").Values)
             Assert.Equal(New Date(2020, 1, 1, 1, 0, 0), visp.Sensors.Find("Flow").FirstTime)
             Assert.Equal(New Single() {1, 2, 3}, target.Stations.Find("Sion").Sensors(0).Values)
@@ -35,13 +38,17 @@ Public Class ExchangeTests
         Using dir As New TempFolder
             Dim source = TwoStationDataSet()
             source.saveSchemaToXML(dir.File("schema.xml"))
+            Dim doc As New Xml.XmlDocument
+            doc.Load(dir.File("schema.xml"))
+            Assert.Equal({"3", "6", "-", "-"}, doc.GetElementsByTagName("lastValue").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray())
+            Assert.Equal(2, doc.GetElementsByTagName("offset").Count)
             Dim fromXml As New DataSet
             fromXml.ValidateSchemaFromXML(dir.File("schema.xml"))
             Assert.Equal(2, fromXml.Stations.Count)
             Assert.Equal(SensorCategoryEnum.Debit, fromXml.Stations.Find("Visp").Sensors.Find("Flow").Category)
             Dim fromDs As New DataSet
             Assert.Equal("OK", fromDs.ValidateSchemaFromDS(source))
-            Assert.Equal(2, fromDs.Stations.Find("Visp").Sensors.Count)
+            Assert.Equal(3, fromDs.Stations.Find("Visp").Sensors.Count)
             Assert.Null(fromDs.Stations.Find("Visp").Sensors.Find("Flow").Values)
         End Using
     End Sub
@@ -92,6 +99,12 @@ Public Class ExchangeTests
         Dim merged = target.Stations.Find("Sion").Sensors(0)
         Assert.Equal(New Single() {1, 2, 30, 40}, merged.Values)
         Assert.Equal(New Date(2020, 1, 1), merged.FirstTime)
+        Dim halfHourly As New DataSet
+        halfHourly.Stations.Add(New Station("Sion", 0, 0, 0))
+        halfHourly.Stations(0).Sensors.Add(HourlySensor("Temperature", SensorCategoryEnum.Temperature, New Date(2020, 1, 1, 4, 0, 0), 50, 55, 60))
+        halfHourly.Stations(0).Sensors(0).TimeStep = 1800
+        target.Merge(halfHourly)
+        Assert.Equal(New Single() {1, 2, 30, 40, 50, 60}, target.Stations.Find("Sion").Sensors(0).Values)
         Assert.Equal(New Single() {7}, target.Stations.Find("Visp").Sensors(0).Values)
     End Sub
 

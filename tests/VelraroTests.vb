@@ -21,6 +21,29 @@ Public Class VelraroTests
     End Sub
 
     <Fact>
+    Public Sub Version1001CatalogueHasNoGroupOrDatasetKeys()
+        Using dir As New TempFolder
+            Using bw As New BinaryWriter(File.Create(dir.File("v1.velraro")))
+                bw.Write("guid") : bw.Write("pc") : bw.Write("user") : bw.Write(Now.ToBinary)
+                bw.Write(1.001F) : bw.Write("old") : bw.Write(Now.ToBinary)
+                bw.Write(2)
+                For Each name In {"OBS", "SIM"}
+                    bw.Write(name) : bw.Write("hydro") : bw.Write(CInt(GroupeCategoryEnum.Real))
+                    bw.Write(1)
+                    bw.Write("Run " & name) : bw.Write(Now.ToBinary) : bw.Write(Now.ToBinary) : bw.Write(Now.ToBinary)
+                    bw.Write("Run " & name & ".single")
+                Next
+            End Using
+            Dim opened As DataBase
+            Using New DialogAnswerer("OK")
+                opened = New Engine().Open(dir.File("v1.velraro"))
+            End Using
+            Assert.Equal("Run OBS.single", opened.FindDataSet("OBS;Run OBS").FileName)
+            Assert.Equal("Run SIM.single", opened.FindDataSet("SIM;Run SIM").FileName)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TimerReloadsWhenAnotherInstanceSavedTheCatalogue()
         Using dir As New TempFolder
             Dim mine = New Engine().NewDataBase(dir.File("db.velraro"))

@@ -25,7 +25,10 @@ Public Class ZipScriptsTests
             Assert.Equal("Run 1.zip", ds.FileName)
             Assert.Equal(New Single() {1, 2}, ds.Stations(0).Sensors(0).Values)
             ZipScripts.DeCompressFullVelraro(dir.File("db.xml"))
-            Assert.Equal("Run 1.single", New Engine().Open(dir.File("db.xml")).FindDataSet("OBS;Run 1").FileName)
+            Assert.False(File.Exists(Path.Combine(dir.Path, "OBS", "Run 1.zip")))
+            Dim back = New Engine().Open(dir.File("db.xml")).FindDataSet("OBS;Run 1")
+            Assert.Equal("Run 1.single", back.FileName)
+            Assert.Equal(New Single() {1, 2}, back.Stations(0).Sensors(0).Values)
         End Using
     End Sub
 
@@ -35,14 +38,14 @@ Public Class ZipScriptsTests
             Dim db = NewDataBaseWithGroup(dir)
             Dim ds = OneStationDataSet("Run 1")
             ds.Stations(0).Sensors.Clear()
-            Dim halfHourly = HourlySensor("T", SensorCategoryEnum.Temperature, New Date(2020, 1, 1), 0, 10, 20, 30)
+            Dim halfHourly = HourlySensor("T", SensorCategoryEnum.Temperature, New Date(2020, 1, 1), 0, 10, 20, 30, 40)
             halfHourly.TimeStep = 1800
             ds.Stations(0).Sensors.Add(halfHourly)
             db.Groups.Find("OBS").DataSets.Add(ds)
             ZipScripts.ConvertDatasetToConstantTimeStep(ds, 3600)
             Dim back = New Engine().Open(dir.File("db.xml")).FindSensor("OBS;Run 1;Sion;T")
             Assert.Equal(3600, back.TimeStep)
-            Assert.Equal(New Single() {0, 20}, back.Values)
+            Assert.Equal(New Single() {0, 20, 40}, back.Values)
             Assert.Equal(1.004F, back.Station.DataSet.Version)
         End Using
     End Sub

@@ -39,7 +39,7 @@ Public Class DataBase
         Dim db As New DataBase
         db.Description = mDescription
         For Each grp As Groupe In mGroups
-            db.Groups.Add(grp.Clone, False)
+            db.Groups.Add(grp.Clone, True)
         Next
         Return db
     End Function
@@ -546,8 +546,8 @@ Public Class DataBase
                             End If
                         End If
 
-                        ' Same rule for ".single" names.
-                        If ds.FullFileName(False).Contains(".single") Then
+                        ' Same rule for ".single" names; ".single.zip" names took the first rule.
+                        If ds.FullFileName(False).EndsWith(".single") Then
                             Dim fi As New System.IO.FileInfo(ds.OldFullFileName)
                             If fi.Exists Then
                                 Dim newFilename As String = ""
@@ -698,7 +698,7 @@ Public Class DataBase
                         Dim grpKey As String
                         ' Group and dataset keys exist only in files whose version is above 1.001;
                         ' older files leave the keys unset.
-                        If dbiVersion > 1.001 Then
+                        If dbiVersion > 1.001F Then
                             grpKey = br.ReadString
                             grp.Key = grpKey
                         End If
@@ -726,7 +726,7 @@ Public Class DataBase
                             End If
                             Dim ds As New DataSet(dsName, dsDateCapture, dsDateRecept)
                             Dim dsKey As String
-                            If dbiVersion > 1.001 Then
+                            If dbiVersion > 1.001F Then
                                 dsKey = br.ReadString
                                 ds.Key = dsKey
                             End If

@@ -596,9 +596,6 @@ Public Class DataSet
                 If LCase(mFileName).Contains(".zip") Then
                     st = Path.Combine(mGroupe.DataBase.Path, mGroupe.Name, ReplaceDatasetCharacters(mFileName))
                     st = st.Replace(".zip", "")
-                    If st.Contains(".single") Then
-                        st = st & ".single"
-                    End If
                     st = st & ".zip"
                     Return st
                 ElseIf LCase(mFileName).Contains(".newfs") Then
@@ -678,6 +675,11 @@ Public Class DataSet
                             newname = ReplaceDatasetCharacters(mDescription) & ".newFS"
                             ' RenameFile throws if the target name already exists. mDescription
                             ' has already changed by then.
+                            My.Computer.FileSystem.RenameFile(OldFullFileName, newname)
+                            FileName = newname
+                        ElseIf mFileName.Contains(".single.zip") Then
+                            Dim newname As String
+                            newname = ReplaceDatasetCharacters(mDescription) & ".single.zip"
                             My.Computer.FileSystem.RenameFile(OldFullFileName, newname)
                             FileName = newname
                         ElseIf mFileName.Contains(".single") Then
@@ -1293,14 +1295,11 @@ Public Class DataSet
 
         For nodeIndex As Integer = 0 To stationNodes.Count - 1
 
-            If nodeIndex >= sensorNodes.Count Then
-                Exit For
-            End If
-
             Dim stationName As String
-            ' ChildNodes(0) of the owning station is its name element. This relies on
-            ' saveSchemaToXML writing "name" first.
-            stationName = sensorNodes(nodeIndex).ParentNode.ParentNode.ChildNodes(0).ChildNodes(0).Value
+            ' ChildNodes(0) of the station is its name element. This relies on saveSchemaToXML
+            ' writing "name" first.
+            stationName = stationNodes(nodeIndex).ChildNodes(0).ChildNodes(0).Value
+            sensorNodes = stationNodes(nodeIndex).Item("sensors").ChildNodes
 
             Dim sta As Station
             sta = Me.Stations.Find(stationName)
@@ -1315,11 +1314,11 @@ Public Class DataSet
             appendElemAndValue(xmlDoc, stationNodes(nodeIndex), "offset", CStr(sta.Offset))
 
 
-            For j As Integer = 0 To CInt(sta.Sensors.Count - 1)
+            For j As Integer = 0 To sensorNodes.Count - 1
                 ' ChildNodes(0) of a sensor element is its description, written first by
                 ' saveSchemaToXML.
-                If sta.Sensors(j).Description = sensorNodes(nodeIndex).ChildNodes(0).ChildNodes(0).Value Then
-                    Dim sen As Sensor = sta.Sensors(j)
+                Dim sen As Sensor = sta.Sensors.Find(sensorNodes(j).ChildNodes(0).ChildNodes(0).Value)
+                If sen IsNot Nothing Then
 
                     Dim sLastDate As Xml.XmlNode
                     sLastDate = sensorNodes(j).Item("lastDate")
@@ -1468,8 +1467,8 @@ Public Class DataSet
             Using IOStream As New FileStream(SchemaFileName, FileMode.OpenOrCreate, FileAccess.Write, FileShare.Read)
                 Dim Writer As New StreamWriter(IOStream, New System.Text.UnicodeEncoding())
                 Writer.WriteLine("VELRARO DataSet Schema")
-                Writer.WriteLine(Me.mStations.Count)
-                For Each Station As Station In mStations
+                Writer.WriteLine(Me.Stations.Count)
+                For Each Station As Station In Stations
                     Dim temp(3) As String
                     temp(0) = Station.Name
                     temp(1) = Station.X.ToString
@@ -1497,8 +1496,8 @@ Public Class DataSet
         Try
             Using IOStream As New FileStream(TextFileName, FileMode.OpenOrCreate, FileAccess.Write, FileShare.Read)
                 Dim Writer As New StreamWriter(IOStream)
-                Writer.WriteLine(Me.mStations.Count)
-                For Each Station As Station In mStations
+                Writer.WriteLine(Me.Stations.Count)
+                For Each Station As Station In Stations
                     Writer.WriteLine(Station.Name)
                     Writer.WriteLine(Station.Sensors.Count)
                     For Each Sensor As Sensor In Station.Sensors
@@ -2481,7 +2480,7 @@ Public Class DataSet
 
             ' When the file is missing nothing is cleared and the dataset stays as it was.
             If tempfile.Exists Then
-                Using IOStream As New FileStream(FullFileName, FileMode.Open, FileAccess.Read)
+                Using IOStream As Stream = If(LCase(FullFileName).Contains(".zip"), ZipController.GetStreamFromVelraroCompressedFile(FullFileName, Me), New FileStream(FullFileName, FileMode.Open, FileAccess.Read))
 
                     Dim Reader As New BinaryReader(IOStream)
 

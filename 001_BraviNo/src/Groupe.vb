@@ -84,16 +84,16 @@ Public Class Groupe
             Return Me.mName
         End Get
         Set(ByVal value As String)
-            ' Setting a different name needs DataBase to be assigned, because the old folder path
-            ' is built from it with no null check.
+            ' Without a DataBase only the name changes: there is no folder to rename.
             If value <> Me.mName Then
 
                 Dim oldName As String = Me.mName
                 Me.mName = value
+                If mDB Is Nothing Then Exit Property
 
                 Dim oldPath As String = Path.Combine(Me.mDB.Path, oldName)
                 Dim info As New DirectoryInfo(oldPath)
-                If info.Exists Then Rename(oldPath, oldPath.Replace(oldName, Me.mName))
+                If info.Exists Then Rename(oldPath, Path.Combine(Me.mDB.Path, Me.mName))
 
                 If GlobalVariables.ExecutionVariables.isSqlVelraroMode Then
                     For Each d In Me.DataSets

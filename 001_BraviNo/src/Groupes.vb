@@ -26,10 +26,6 @@ Public Class Groupes
     Public Sub Add(ByVal Groupe As Groupe, Optional ByVal skipDatabaseSave As Boolean = False)
         Me.mList.Add(Groupe)
         If Not skipDatabaseSave Then
-            ' Must be set before the rename below, because the Name setter builds the old folder
-            ' path from DataBase.Path.
-            Groupe.DataBase = Me.mDB
-
             'Creation du repertoire
             Dim path As String = System.IO.Path.Combine(Me.mDB.Path, Groupe.Name)
             Dim info As New DirectoryInfo(path)
@@ -40,7 +36,7 @@ Public Class Groupes
                 'so for now we just discard this. Maybe we can have a warning "group already exist" or something else, but I realy don't find what to do so
                 'I preffer just do not do noting and rename it... at least we can import both groups.
 
-                Groupe.Name = Groupe.Name & " - " & DateAndTime.Now.Date.ToString.Replace(":", ".") & "." & DateAndTime.Now.Second & "." & DateAndTime.Now.Millisecond
+                Groupe.Name = Groupe.Name & " - " & DateAndTime.Now.Date.ToString("dd.MM.yyyy HH.mm.ss") & "." & DateAndTime.Now.Second & "." & DateAndTime.Now.Millisecond
 
                 'Creation du repertoire
                 path = System.IO.Path.Combine(Me.mDB.Path, Groupe.Name)
@@ -50,6 +46,9 @@ Public Class Groupes
             Else
                 info.Create()
             End If
+            ' Set after the rename above, so that the rename leaves the existing group's folder in
+            ' place.
+            Groupe.DataBase = Me.mDB
 
             ' In SQL mode the database file is not saved here.
             If GlobalVariables.ExecutionVariables.isSqlVelraroMode Then

@@ -128,8 +128,8 @@ Public Module ZipScripts
     End Sub
 
     ''' <summary>
-    ''' No file is written or deleted here: each .zip dataset only has its stored name changed
-    ''' to cleaned description plus ".single".
+    ''' Writes each .zip dataset's content to cleaned description plus ".single" in the same
+    ''' folder, then deletes the .zip.
     ''' </summary>
     Public Sub DeCompressFullVelraro(velraroFileFullPath As String)
         Dim E As New Engine
@@ -161,10 +161,14 @@ Public Module ZipScripts
                 Dim newFileName As String = myDs.ReplaceDatasetCharacters(TempDescription) & ".single"
 
                 Dim newFullFileName As String = Path.Combine(newfolder, newFileName)
+                Using output As New FileStream(newFullFileName, FileMode.Create)
+                    ZipController.GetStreamFromVelraroCompressedFile(oldFI.FullName, myDs).CopyTo(output)
+                End Using
 
                 'updater Sql line
                 myDs.FileName = newFileName
                 If GlobalVariables.ExecutionVariables.isSqlVelraroMode Then myDs.sql_insertOrUpdateInfo(False)
+                oldFI.Delete()
 
             Next
             myDB.Save()
