@@ -1289,8 +1289,6 @@ Public Class DataSet
         Dim Stats As Stations = Me.Stations()
         Dim stationNodes As Xml.XmlNodeList
         stationNodes = xmlDoc.GetElementsByTagName("station")
-        Dim sensorNodes As Xml.XmlNodeList
-        sensorNodes = xmlDoc.GetElementsByTagName("sensor")
 
 
         For nodeIndex As Integer = 0 To stationNodes.Count - 1
@@ -1299,7 +1297,7 @@ Public Class DataSet
             ' ChildNodes(0) of the station is its name element. This relies on saveSchemaToXML
             ' writing "name" first.
             stationName = stationNodes(nodeIndex).ChildNodes(0).ChildNodes(0).Value
-            sensorNodes = stationNodes(nodeIndex).Item("sensors").ChildNodes
+            Dim sensorNodes As Xml.XmlNodeList = stationNodes(nodeIndex).Item("sensors").ChildNodes
 
             Dim sta As Station
             sta = Me.Stations.Find(stationName)
