@@ -32,6 +32,7 @@ Public Class GroupAndDataSetTests
             Dim second As New Groupe("data", "hydro", GroupeCategoryEnum.Real)
             db.Groups.Add(second)
             Assert.StartsWith("data - ", second.Name)
+            Assert.InRange(Date.ParseExact(second.Name.Substring(7, 19), "dd.MM.yyyy HH.mm.ss", Globalization.CultureInfo.InvariantCulture), Now.AddMinutes(-1), Now)
             Assert.True(Directory.Exists(Path.Combine(home, second.Name)))
             Assert.True(File.Exists(Path.Combine(home, "data", "Run 1.single")))
             first.Name = "obs"
@@ -71,6 +72,9 @@ Public Class GroupAndDataSetTests
             Assert.False(ds.IsInMemory)
             Assert.Equal(New Single() {1, 2, 7}, ds.Stations(0).Sensors.Find("Temperature").Values)
             Assert.Equal(New Date(2020, 1, 1, 2, 0, 0), ds.LastDate)
+            ds.Close()
+            File.Delete(ds.FullFileName)
+            Assert.ThrowsAny(Of Exception)(Function() ds.Stations)
         End Using
     End Sub
 
@@ -97,6 +101,24 @@ Public Class GroupAndDataSetTests
     End Sub
 
     <Fact>
+    Public Sub StationsOfTheSameNameAreEachKeptWhenSorted()
+        Using dir As New TempFolder
+            Dim g = NewDataBaseWithGroup(dir).Groups.Find("OBS")
+            Dim ds = OneStationDataSet("Run 1", 1, 2)
+            ds.Stations.Add(New Station("Sion", "SI2", "Meteo", 1, 1, 1))
+            ds.Stations.Add(New Station("Aarau", "AAR", "Meteo", 0, 0, 0))
+            g.DataSets.Add(ds)
+            ds.SortStations()
+            Assert.Equal({"AAR", "SIO", "SI2"}, g.DataSets.Find("Run 1 sorted").Stations.Cast(Of Station).Select(Function(s) s.Code).ToArray())
+            ds.Stations(1).Offset = 7
+            ds.Stations.Sort()
+            Assert.Equal({"AAR", "SIO", "SI2"}, ds.Stations.Cast(Of Station).Select(Function(s) s.Code).ToArray())
+            Assert.Equal(7, ds.Stations(2).Offset)
+            Assert.Equal(ds.FullPath & ";Sion", ds.Stations(2).FullPath)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GroupCategoryIsSavedAndCloneCopiesItsDatasets()
         Using dir As New TempFolder
             Dim db = NewDataBaseWithGroup(dir)
@@ -109,6 +131,10 @@ Public Class GroupAndDataSetTests
             Assert.NotSame(g.DataSets.Find("Run 1"), copy.DataSets.Find("Run 1"))
             Assert.Equal(g.DataSets.Find("Run 1").Key, copy.DataSets.Find("Run 1").Key)
             Assert.Equal(g.DataSets.Find("Run 1").Key, db.Clone().FindDataSet("OBS;Run 1").Key)
+            db.Description = "app"
+            Dim shown = Windows.Forms.Application.OpenForms.Count
+            Assert.Equal("app", db.Clone().Description)
+            Assert.Equal(shown, Windows.Forms.Application.OpenForms.Count)
         End Using
     End Sub
 

@@ -18,18 +18,22 @@ Public Class ExchangeTests
         Using dir As New TempFolder
             NewDataBaseWithGroup(dir).Groups.Find("OBS").DataSets.Add(TwoStationDataSet())
             Dim source = New Engine().Open(dir.File("db.xml")).FindDataSet("OBS;Run 1")
+            source.Stations.Find("Sion").Sensors(0).Values(0) = 1.5
+            Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
             source.ExportSchema(dir.File("schema.txt"))
             source.ExportToText(dir.File("values.txt"))
             Dim target As New DataSet
             Assert.Equal("OK", target.ValidateSchema(dir.File("schema.txt")))
             target.ImportFromText(dir.File("values.txt"))
+            Threading.Thread.CurrentThread.CurrentCulture = culture
             Dim visp = target.Stations.Find("Visp")
             Assert.Equal(650.0F, visp.Z)
             Assert.IsType(Of CSPrecFromCumul)(visp.Sensors.Find("Rain rate"))
             Assert.IsType(Of CSTempfromDayMinMax)(visp.Sensors.Find("T range"))
             Assert.Equal(New Single() {5, 6}, visp.Sensors.Find("Flow").Values)
             Assert.Equal(New Date(2020, 1, 1, 1, 0, 0), visp.Sensors.Find("Flow").FirstTime)
-            Assert.Equal(New Single() {1, 2, 3}, target.Stations.Find("Sion").Sensors(0).Values)
+            Assert.Equal(New Single() {1.5, 2, 3}, target.Stations.Find("Sion").Sensors(0).Values)
         End Using
     End Sub
 

@@ -21,6 +21,26 @@ Public Class VelraroTests
     End Sub
 
     <Fact>
+    Public Sub UpperCaseVelraroKeepsItsBinaryFile()
+        Using dir As New TempFolder
+            Dim db = New Engine().NewDataBase(dir.File("old.velraro"))
+            db.Groups.Add(New Groupe("OBS", "hydro", GroupeCategoryEnum.Real))
+            db.saveVELRARO(dir.File("old.velraro"), False)
+            File.Move(dir.File("old.velraro"), dir.File("UP.VELRARO"))
+            Dim binary = File.ReadAllBytes(dir.File("UP.VELRARO"))
+            Dim opened As DataBase
+            Using New DialogAnswerer("OK")
+                opened = New Engine().Open(dir.File("UP.VELRARO"))
+            End Using
+            Assert.Matches("UP_\d{12}\.xml$", opened.FileName)
+            opened.FileName = dir.File("UP.VELRARO")
+            opened.Save()
+            Assert.True(File.Exists(dir.File("UP.xml")))
+            Assert.Equal(binary, File.ReadAllBytes(dir.File("UP.VELRARO")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Version1001CatalogueHasNoGroupOrDatasetKeys()
         Using dir As New TempFolder
             Using bw As New BinaryWriter(File.Create(dir.File("v1.velraro")))

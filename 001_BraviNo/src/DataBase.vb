@@ -37,7 +37,8 @@ Public Class DataBase
     ''' </summary>
     Public Function Clone() As DataBase
         Dim db As New DataBase
-        db.Description = mDescription
+        ' The field, not the property, whose setter would save a database that has no file.
+        db.mDescription = mDescription
         For Each grp As Groupe In mGroups
             db.Groups.Add(grp.Clone, True)
         Next
@@ -314,7 +315,7 @@ Public Class DataBase
     Public Sub Save()
         If UCase(mFileName).EndsWith(".VELRARO") Then
             ' Si un fichier VELRARO (format historique) est lu on le change en fichier XML à sauver
-            Dim newXmlFileName As String = mFileName.Replace(".velraro", ".xml")
+            Dim newXmlFileName As String = IO.Path.ChangeExtension(mFileName, ".xml")
             saveXml(newXmlFileName)
         ElseIf UCase(mFileName).EndsWith(".XML") Then
             saveXml(mFileName)
@@ -653,7 +654,7 @@ Public Class DataBase
             If File.Exists(mFileName) Then
                 ' Example: "data.velraro" becomes "data_" plus a 12-digit yyyyMMddHHmm stamp plus
                 ' ".xml", so each conversion gets its own file and the binary one is kept.
-                Dim newXmlFileName As String = mFileName.Replace(".velraro", "_" + String.Format("{0:yyyyMMddHHmm}", Date.Now) + ".xml")
+                Dim newXmlFileName As String = IO.Path.ChangeExtension(mFileName, Nothing) + "_" + String.Format("{0:yyyyMMddHHmm}", Date.Now) + ".xml"
                 readVELRARO(mFileName)
                 saveXml(newXmlFileName)
                 ' Switched only after saveXml returns, so later saves go to the XML file, which has
@@ -678,8 +679,8 @@ Public Class DataBase
             Dim br As New BinaryReader(fs)
             Try
                 Try
-                    ' Existing groups are cleared first. An error part-way leaves the groups read
-                    ' up to that point, since the inner catch only logs.
+                    ' Existing groups are cleared first. An error part-way is logged and passed
+                    ' on, so a damaged file is not taken for a whole catalogue.
                     mGroups.ClearInternal()
                     mGuid = br.ReadString
                     mLastComputer = br.ReadString
@@ -741,6 +742,7 @@ Public Class DataBase
                     Debug.Print("Lecture de la BD à " & Now.ToString)
                 Catch ex As Exception
                     Debug.Print("Erreur interne dans le Read à " & Now.ToString)
+                    Throw
                 End Try
             Finally
                 br.Close()
@@ -749,6 +751,7 @@ Public Class DataBase
             End Try
         Catch ex As Exception
             Debug.Print("Erreur dans le Read à " & Now.ToString & " " & ex.Message)
+            Throw
         End Try
     End Sub
 
@@ -1027,7 +1030,7 @@ Public Class DataBase
     ''' </summary>
     Sub RecoverFromBinaryFiles()
         Dim dbDir As New IO.DirectoryInfo("x:\BD_XML")
-        Dim out As New System.IO.StreamWriter("X:\BDXML_RECOVER.txt")
+        Using out As New System.IO.StreamWriter("X:\BDXML_RECOVER.txt")
         Dim errPath As New List(Of String)
         Dim resultsPaths As New Generic.Dictionary(Of String, String)
         Dim line As String = ""
@@ -1071,7 +1074,7 @@ Public Class DataBase
             End Try
         Next
         out.Close()
-        out.Dispose()
+        End Using
     End Sub
 #End Region
 

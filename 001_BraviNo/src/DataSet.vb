@@ -1031,8 +1031,11 @@ Public Class DataSet
         Next
         list.Sort()
         Dim dStat As Station
+        Dim index As Integer = 0
         For Each nom As String In list
-            dStat = Me.Stations.Find(nom)
+            ' Stations of the same name follow one another, each found after the one before.
+            If dStat IsNot Nothing AndAlso dStat.Name = nom Then index += 1 Else index = 0
+            dStat = Me.Stations.Find(nom, index)
             DS.Stations.Add(dStat.Clone)
 
         Next
@@ -1462,7 +1465,7 @@ Public Class DataSet
     ''' </summary>
     Public Sub ExportSchema(ByVal SchemaFileName As String)
         Try
-            Using IOStream As New FileStream(SchemaFileName, FileMode.OpenOrCreate, FileAccess.Write, FileShare.Read)
+            Using IOStream As New FileStream(SchemaFileName, FileMode.Create, FileAccess.Write, FileShare.Read)
                 Dim Writer As New StreamWriter(IOStream, New System.Text.UnicodeEncoding())
                 Writer.WriteLine("VELRARO DataSet Schema")
                 Writer.WriteLine(Me.Stations.Count)
@@ -1487,12 +1490,12 @@ Public Class DataSet
     End Sub
     ''' <summary>
     ''' Format: station count, then for each station its name and sensor count. Each sensor follows
-    ''' with its description, value count and one "date,value" line per value. ImportFromText reads
-    ''' this layout.
+    ''' with its description, value count and one "date,value" line per value, the value with a "."
+    ''' decimal point whatever the culture. ImportFromText reads this layout.
     ''' </summary>
     Public Sub ExportToText(ByVal TextFileName As String)
         Try
-            Using IOStream As New FileStream(TextFileName, FileMode.OpenOrCreate, FileAccess.Write, FileShare.Read)
+            Using IOStream As New FileStream(TextFileName, FileMode.Create, FileAccess.Write, FileShare.Read)
                 Dim Writer As New StreamWriter(IOStream)
                 Writer.WriteLine(Me.Stations.Count)
                 For Each Station As Station In Stations
@@ -1502,7 +1505,7 @@ Public Class DataSet
                         Writer.WriteLine(Sensor.Description)
                         Writer.WriteLine(Sensor.Count)
                         For i As Integer = 0 To Sensor.Count - 1
-                            Writer.WriteLine(Sensor(i).ToString & "," & Sensor.Values(i).ToString)
+                            Writer.WriteLine(Sensor(i).ToString & "," & Sensor.Values(i).ToString(Globalization.CultureInfo.InvariantCulture))
                         Next
                     Next
                 Next
@@ -1552,7 +1555,7 @@ Public Class DataSet
                                     Dim ddate As DateTime
                                     Dim Value As Single
                                     If DateTime.TryParse(temps(0), ddate) Then
-                                        If Single.TryParse(temps(1), Value) Then
+                                        If Single.TryParse(temps(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Value) Then
                                             If k = 0 Then Sensor.FirstTime = ddate
                                             ' The time step is the gap between the first two rows,
                                             ' so 00:00 and 01:00 give 3600. Rows that fail to
@@ -1638,8 +1641,9 @@ Public Class DataSet
             zipStream.Write(ba, 0, ba.Length)
 
         Catch ex As Exception
-
-            Dim ererr As Integer = -1
+            ' The package is closed and the error goes on, so Save keeps the original file.
+            zipFile.Close()
+            Throw
         End Try
 
         ' Closing the package writes it to disk. Without this the zip file is incomplete.
@@ -1874,9 +1878,8 @@ Public Class DataSet
 
     End Function
     ''' <summary>
-    ''' Tries up to three times with a 5 s pause after each failure. Failures are swallowed, so
-    ''' after three failures the dataset is cleared, not in memory and no exception reaches the
-    ''' caller.
+    ''' Tries up to three times with a 5 s pause after each failure. After the third failure the
+    ''' dataset is cleared, not in memory, and the error reaches the caller.
     ''' </summary>
     Public Sub Read(ByVal constanttimestep As Boolean, Optional ByVal fullFileName As String = Nothing)
         Dim Success As Boolean = False
@@ -1931,6 +1934,7 @@ Public Class DataSet
                 ' attempt.
                 Close()
                 Success = False
+                If i = Trys Then Throw
                 Threading.Thread.Sleep(5000)
                 Continue For
             End Try

@@ -97,6 +97,7 @@ Friend Module FontoExporter
         returnProcess.WaitForExit()
 
         Dim result = returnProcess.ExitCode
+        returnProcess.Dispose()
 
         If result <> 0 Then
             Throw New Exception(String.Format("Fonto export exited with a code <> 0. Check dbmanager logfile for details: '{0}'", logfile))

@@ -178,7 +178,7 @@ Public Class Groupe
         ' timesPerDay must be at least 1, because 24/0 cannot be converted to Integer. Example: 4
         ' gives hourStep 6 and margins 18, 12, 6 and 0.
         Dim hourStep As Integer = 24 / timesPerDay
-        Dim closestTimeMargin As Integer = -1
+        Dim closestTimeMargin As Integer = 0
 
         'From 0 to end of day
         For margin As Integer = 24 - hourStep To 0 Step -hourStep

@@ -36,7 +36,7 @@ Public Class Groupes
                 'so for now we just discard this. Maybe we can have a warning "group already exist" or something else, but I realy don't find what to do so
                 'I preffer just do not do noting and rename it... at least we can import both groups.
 
-                Groupe.Name = Groupe.Name & " - " & DateAndTime.Now.Date.ToString("dd.MM.yyyy HH.mm.ss") & "." & DateAndTime.Now.Second & "." & DateAndTime.Now.Millisecond
+                Groupe.Name = Groupe.Name & " - " & DateAndTime.Now.ToString("dd.MM.yyyy HH.mm.ss") & "." & DateAndTime.Now.Second & "." & DateAndTime.Now.Millisecond
 
                 'Creation du repertoire
                 path = System.IO.Path.Combine(Me.mDB.Path, Groupe.Name)

@@ -72,6 +72,7 @@ Public Class Station
         ' Keeps the key, so the clone counts as the same station for key lookups. Sensors.Add
         ' re-points each copied sensor to the clone.
         myStation.Key = Me.Key
+        myStation.Offset = Me.Offset
         Dim Sensor As Sensor
         For Each Sensor In mSensors
             myStation.Sensors.Add(Sensor.Clone)

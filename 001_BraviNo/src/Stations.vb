@@ -313,7 +313,8 @@ Public Class Stations
 
     ''' <summary>
     ''' Rebuilds the list from clones ordered by name, so references to the former Station
-    ''' objects no longer belong to this collection. Keys survive because Clone copies them.
+    ''' objects no longer belong to this collection. Keys survive because Clone copies them, and
+    ''' stations of the same name keep their order.
     ''' </summary>
     Public Sub Sort()
         Dim mySortList As New List(Of String)
@@ -325,7 +326,9 @@ Public Class Stations
         For i As Integer = 0 To mySortList.Count - 1
             Dim mystation As Station = Me.Find(mySortList(i))
             Dim myNewStation As Station = mystation.Clone
+            myNewStation.DataSet = Me.mDS
             newList.Add(myNewStation)
+            mList.Remove(mystation)
         Next
         For i As Integer = mList.Count - 1 To 0 Step -1
             mList.Remove(mList(i))

@@ -34,9 +34,10 @@ Public Module ZipController
 
         ' Packaging also writes a [Content_Types].xml entry, which is why readers filter
         ' entries by extension.
-        Dim zip = System.IO.Packaging.Package.Open(outputFileFullPath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        Using zip = System.IO.Packaging.Package.Open(outputFileFullPath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
         AddFileToArchive(zip, inputFileFullPath, nameOfFileInsideZip)
         zip.Close()
+        End Using
 
     End Sub
 
@@ -44,7 +45,7 @@ Public Module ZipController
 
         If (File.Exists(outputFileFullPath)) Then File.Delete(outputFileFullPath)
 
-        Dim myZip = System.IO.Packaging.Package.Open(outputFileFullPath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
+        Using myZip = System.IO.Packaging.Package.Open(outputFileFullPath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
         ' Parts are named by file name alone, so equal names from different folders collide.
         For Each fileToAdd As String In inputFilePaths
 
@@ -53,6 +54,7 @@ Public Module ZipController
         Next
 
         myZip.Close()
+        End Using
 
     End Sub
 
