@@ -26,6 +26,8 @@ Public Class SensorTests
         Assert.Equal(15.0F, HourlySensor("R", SensorCategoryEnum.None, T0, 10, 20, 30, 40).MinValue(T0.AddMinutes(30), T0.AddMinutes(150)))
         Assert.Equal(55.0F, HourlySensor("F", SensorCategoryEnum.None, T0, 60, 50, 40, 30).MaxValue(T0.AddMinutes(30), T0.AddMinutes(150)))
         Assert.Equal(2.0F, HourlySensor("E", SensorCategoryEnum.None, T0, 1, 5, 6, 2, 7).CountEvents(5))
+        Dim empty As New MeasuredSensor("X", SensorCategoryEnum.None, SensorUnitEnum.None)
+        Assert.Equal({0.0F, 0.0F}, {empty.MinValue, empty.MaxValue})
     End Sub
 
     <Fact>
@@ -51,6 +53,9 @@ Public Class SensorTests
         Dim badFirst = HourlySensor("T", SensorCategoryEnum.None, T0, -9999, 2, 3)
         badFirst.CleanBadValues("-9999")
         Assert.Equal(New Single() {-9999, 2, 3}, badFirst.Values)
+        Dim gap = HourlySensor("T", SensorCategoryEnum.None, T0, 1, Single.NaN, 3)
+        gap.CleanBadValues("NaN")
+        Assert.Equal(New Single() {1, 1, 3}, gap.Values)
         Dim spike = HourlySensor("T", SensorCategoryEnum.None, T0, 1, 1, 1, 1, 1, 1, 1, 1, 90, 1, 1, 1, 1, 1, 1, 1, 1)
         spike.CorrectBadValuesBySmoothByMoving(7)
         Assert.True(spike.Values(8) < 20)

@@ -31,6 +31,24 @@ Public Class StochasticTests
     End Sub
 
     <Fact>
+    Public Sub CorrectionFileWithAMissingDayAndAnEarlyEnd()
+        Using dir As New TempFolder
+            Dim db = NewDataBaseWithGroup(dir)
+            Reference(db, New Date(2000, 1, 1), 60 * 24)
+            File.WriteAllLines(dir.File("Sion.txt"), {"date" & vbTab & "p" & vbTab & "t", "02.01.2030" & vbTab & "1.5" & vbTab & "2"})
+            Dim gen As New StochasticGenerator With {.BD = db, .GrName = "NONE", .DSName = "Ref", .FolderName = dir.Path, .NumCorDays = 3, .NumCorMonth = 1, .NumScenario = 1, .ScenarioName = "Scen",
+                .DateStart = New Date(2030, 1, 1), .DateEnd = New Date(2030, 1, 3), .DateStartRef = New Date(2000, 1, 1), .DateEndRef = New Date(2000, 12, 31)}
+            Using New DialogAnswerer("OK")
+                Assert.Equal("Bad Group name", gen.Climate_Generetor_Stochastic())
+            End Using
+            gen.GrName = "OBS"
+            Assert.Equal("fertig!", gen.Climate_Generetor_Stochastic())
+            Dim p = db.FindSensor("OBS;1 Scen;Sion;P")
+            Assert.Equal({2.0F, 3.0F, 2.0F}, {p.interpolate(New Date(2030, 1, 1, 5, 0, 0)), p.interpolate(New Date(2030, 1, 2, 5, 0, 0)), p.interpolate(New Date(2030, 1, 3, 5, 0, 0))})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnnualDatasetsAreYearlySlicesMovedToThisYear()
         Using dir As New TempFolder
             Dim db = NewDataBaseWithGroup(dir)

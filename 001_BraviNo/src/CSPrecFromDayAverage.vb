@@ -290,7 +290,7 @@ Public Class CSPrecFromDayAverage
             Application.DoEvents()
             frm.Refresh()
 
-            If XJ.Values(iDay) <> System.Single.NaN Then
+            If Not System.Single.IsNaN(XJ.Values(iDay)) Then
 
                 'donnee existante
                 Dim interpBetweenTwoHours As Boolean = False

@@ -228,9 +228,12 @@ Public Class CSTempfromDayMinMax
                 For j = 0 To 23
                     ' Maps the reference value from its range onto this day's range. For
                     ' example, reference 10–20 at 15 with a day of 4–14 gives 9. A flat
-                    ' reference day makes the divisor zero, and Single division then yields
-                    ' NaN or infinity without throwing.
-                    Me.Values(i * 24 + j) = ((HRef.Values(t.AddHours(j), SensorInterpolationModeEnum.Linear) - Tmin) / (TMax - Tmin) * (TMaxTJ - TMinTJ)) + TMinTJ
+                    ' reference day has no range and gives the day's mean value.
+                    If TMax = Tmin Then
+                        Me.Values(i * 24 + j) = ((TMaxTJ + TMinTJ) / 2)
+                    Else
+                        Me.Values(i * 24 + j) = ((HRef.Values(t.AddHours(j), SensorInterpolationModeEnum.Linear) - Tmin) / (TMax - Tmin) * (TMaxTJ - TMinTJ)) + TMinTJ
+                    End If
                 Next
             End If
 

@@ -188,7 +188,7 @@ Public Class CSTempFromDayAverage
         For i = 0 To Tj.Count - 1
             t = Tj.Time(i)
             jj = Tj.Values(i)
-            If (jj = Single.NaN) Then
+            If Single.IsNaN(jj) Then
             Else
                 ' Reset for every day, so each day can fall back to the second reference or to
                 ' a flat value on its own.
@@ -277,6 +277,7 @@ Public Class CSTempFromDayAverage
                         Unit = System.Enum.Parse(GetType(SensorUnitEnum), values(2))
                         Me.InterpolationMode = System.Enum.Parse(GetType(SensorInterpolationModeEnum), values(3))
                         mNbPointsMin = values(4)
+                        mIsComputed = False
                     End If
                 End If
             Catch ex As Exception

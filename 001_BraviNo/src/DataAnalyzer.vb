@@ -246,7 +246,7 @@ Public Class DataAnalyzer
     Public Function CompileDS() As String
 
         If mVELRARO IsNot Nothing Then
-            Dim myGroup As Groupe = mVELRARO.Groups.Find(mGroup.Name)
+            Dim myGroup As Groupe = mVELRARO.Groups.Find(Group)
             If myGroup IsNot Nothing Then
 
                 Dim tempDateFinal As New DateTime
@@ -274,6 +274,8 @@ Public Class DataAnalyzer
                             Ds.Clear()
                             Return "Bad station in list"
                         End If
+                    Else
+                        Return "Bad name for DS Base"
                     End If
 
                     ' The body runs at least once. Because the loop stops only when the date
@@ -297,6 +299,7 @@ Public Class DataAnalyzer
                             End If
                             Ds = Nothing
                             Ds = myGroup.DataSets.Find(tempDSName)
+                            If Ds Is Nothing Then Return "Bad dataset name."
                             ' The peak is taken between LeadTime-Frequency and LeadTime hours
                             ' after the dataset's first time. LeadTime 24 and Frequency 24 give
                             ' hours 0 to 24; LeadTime 48 gives hours 24 to 48.
@@ -309,13 +312,15 @@ Public Class DataAnalyzer
                         listofmaxSorted.Sort()
                         listofmaxSorted2.Clear()
                         ' Turns sorted peaks into 1-based member numbers. Peaks 5, 2, 9 for
-                        ' members 1, 2, 3 sort to 2, 5, 9 and give the ranking 2, 1, 3.
+                        ' members 1, 2, 3 sort to 2, 5, 9 and give the ranking 2, 1, 3. Equal
+                        ' peaks take their members in member order, each member once.
                         For Each triepeu As Single In listofmaxSorted
                             Dim temppos As Integer = 1
 
                             For Each listofmaxH As Single In listofmax
-                                If listofmaxH = triepeu Then
+                                If listofmaxH = triepeu AndAlso Not listofmaxSorted2.Contains(temppos) Then
                                     listofmaxSorted2.Add(temppos)
+                                    Exit For
                                 End If
                                 temppos = temppos + 1
                             Next
@@ -434,7 +439,7 @@ Public Class DataAnalyzer
     Public Function Persistance() As String
 
         If mVELRARO IsNot Nothing Then
-            Dim myGroup As Groupe = mVELRARO.Groups.Find(mGroup.Name)
+            Dim myGroup As Groupe = mVELRARO.Groups.Find(Group)
             If myGroup IsNot Nothing Then
 
                 Dim mydsPERS As New DataSet
@@ -521,7 +526,7 @@ Public Class DataAnalyzer
             End If
 
         Else
-
+            Return "No VELRARO in memory"
         End If
 
     End Function

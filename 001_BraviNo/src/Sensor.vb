@@ -377,15 +377,17 @@ Public MustInherit Class Sensor
             End If
         End Get
     End Property
-    'This property returns the maximum of values
+    'This property returns the maximum of values, or 0 when there are none
     Public ReadOnly Property MaxValue As Single
         Get
+            If mValues Is Nothing OrElse mValues.Count = 0 Then Return 0
             Return mValues.Max
         End Get
     End Property
-    'This property returns the minimum of values
+    'This property returns the minimum of values, or 0 when there are none
     Public ReadOnly Property MinValue As Single
         Get
+            If mValues Is Nothing OrElse mValues.Count = 0 Then Return 0
             Return mValues.Min
         End Get
     End Property
@@ -559,11 +561,11 @@ Public MustInherit Class Sensor
                     bv = CSng(arrayOfStrBadValues(k))
                 End If
                 Dim vstr As String = v.ToString()
-                ' NaN never equals anything, so v = bv cannot match a NaN. A NaN is only replaced
-                ' when its text contains "Non".
+                ' NaN never equals anything, so a NaN bad value matches through IsNaN, whatever the
+                ' culture's text for NaN.
                 If vstr.Contains("Non") Then
                     mValues(i) = mValues(i - 1)
-                ElseIf v = bv Then
+                ElseIf v = bv OrElse (Single.IsNaN(v) AndAlso Single.IsNaN(bv)) Then
                     mValues(i) = mValues(i - 1)
                 End If
             Next

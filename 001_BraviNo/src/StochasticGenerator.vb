@@ -143,11 +143,11 @@ Public Class StochasticGenerator
         Dim Rnd1 As New Random(Now.Millisecond)
 
         Dim G As Groupe = _BD.Groups.Find(_GrName)
-        If G Is Nothing Then MsgBox("Bad Group name")
+        If G Is Nothing Then MsgBox("Bad Group name") : Return "Bad Group name"
         DM.Group = G
 
         Dim D As DataSet = G.DataSets.Find(_DSName)
-        If D Is Nothing Then MsgBox("Bad DS name")
+        If D Is Nothing Then MsgBox("Bad DS name") : Return "Bad DS name"
 
         Dim FSuivi As New frmSuivi
         Try
@@ -238,20 +238,26 @@ Public Class StochasticGenerator
                         Dim MyDir = New DirectoryInfo(_FolderName)
                         ' One header line, then tab-separated rows of date, precipitation
                         ' factor and temperature offset, parsed with the current culture.
-                        Dim sr As StreamReader = New StreamReader(_FolderName & "\" & Station.Name & ".txt")
+                        Using sr As StreamReader = New StreamReader(_FolderName & "\" & Station.Name & ".txt")
 
                         sr.ReadLine()
 
                         ' Defaults 1.0 and 0.0 leave values unchanged on days without a
                         ' matching row.
+                        Dim LN() As String = Nothing
                         For Il = 0 To DayList.Count - 1
                             PrecipCor.Add(1.0)
                             TempeCor.Add(0.0)
                             Dim DateCor As Date
                             ' The reader never rewinds, so rows must be in ascending date
-                            ' order; rows before the current day are consumed and skipped.
+                            ' order; rows before the current day are consumed and skipped, and a
+                            ' row of a later day waits for that day. The end of the file ends
+                            ' the search.
                             Do
-                                Dim LN() As String = Split(sr.ReadLine(), vbTab)
+                                If LN Is Nothing Then
+                                    If sr.EndOfStream Then Exit Do
+                                    LN = Split(sr.ReadLine(), vbTab)
+                                End If
                                 DateCor = Date.ParseExact(LN(0), "dd.MM.yyyy", System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat)
                                 Dim diff = DateCor.Subtract(DayList.Item(Il))
 
@@ -261,18 +267,18 @@ Public Class StochasticGenerator
                                     Exit Do
                                 End If
 
-                                diff = DateCor.Subtract(_DateEnd)
-                                ' A row at or after DateEnd stops the search and the day keeps
-                                ' its defaults.
-                                If diff.TotalDays >= 0 Then Exit Do
+                                ' A later row stops the search and the day keeps its defaults.
+                                If diff.TotalDays > 0 Then Exit Do
+                                LN = Nothing
                             Loop
 
                         Next Il
 
                         sr.Close()
+                        End Using
                     Catch ex As Exception
-                        ' Any read or parse error aborts all remaining scenarios; the outer
-                        ' Catch shows and returns it.
+                        ' Any read or parse error closes the file and aborts all remaining
+                        ' scenarios; the outer Catch shows and returns it.
                         Throw New Exception("'ERROR READING FILE : " & _FolderName & "\" & Station.Name & ".txt'" & vbNewLine & vbNewLine & ex.ToString)
                     End Try
 
@@ -342,11 +348,11 @@ Public Class StochasticGenerator
         Dim EndYear As Integer = 2012
 
         Dim G As Groupe = _BD.Groups.Find(_GrName)
-        If G Is Nothing Then MsgBox("Bad Group name")
+        If G Is Nothing Then MsgBox("Bad Group name") : Return "Bad Group name"
         DM.Group = G
 
         Dim D As DataSet = G.DataSets.Find(_DSName)
-        If D Is Nothing Then MsgBox("Bad DS name")
+        If D Is Nothing Then MsgBox("Bad DS name") : Return "Bad DS name"
 
         For y As Integer = StartYear To EndYear
 
