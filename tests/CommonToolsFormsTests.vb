@@ -77,6 +77,8 @@ Public Class CommonToolsFormsTests
             Assert.Equal(29, toolbar.Width)
             Find(Of Button)(frm, "btnHide").PerformClick()
             Assert.Equal(224, toolbar.Width)
+            Find(Of SuperChart)(frm, "SuperChart1").ListOfSeries = New List(Of SuperSerie) From {New SuperSerie("Rain", LeftOrRight.RightAxis, TopOrBottom.BottomAxis, Color.Blue, Drawing2D.DashStyle.Solid, 1, {T0, T0.AddHours(1)}, {1, 2}, 0, 1, "mm")}
+            Assert.Equal(New Single() {1, 2}, surface.Drawables.OfType(Of NPlot.LinePlot)().Last().DataSource)
             Pump(100)
         End Using
     End Sub
@@ -111,6 +113,7 @@ Public Class ShowTreeTests
         Using frm = NewTree()
             Dim root = frm.TreeView1.Nodes(0)
             Dim sion = root.Nodes(0)
+            Menu(frm, root, "Copy Node")
             Menu(frm, sion, "Copy Node")
             Menu(frm, root, "Paste Node")
             Assert.Equal(2, root.Nodes.Count)

@@ -154,11 +154,12 @@ Public Class XmlAndTextToolsTests
     <Fact>
     Public Sub SortsElementsByTheirKey()
         Using dir As New TempFolder
-            File.WriteAllText(dir.File("in.xml"), "<root><st><name>c</name></st><st><name>a</name></st><st><name>b</name></st></root>")
+            File.WriteAllText(dir.File("in.xml"), "<root><st><name>c</name><v>1</v></st><st><name>a</name></st><st><name>b</name></st><st><name>c</name><v>2</v></st></root>")
             XmlTools.sortXml(dir.File("in.xml"), dir.File("out.xml"), "name")
             Dim doc As New Xml.XmlDocument
             doc.Load(dir.File("out.xml"))
-            Assert.Equal({"a", "b", "c"}, doc.GetElementsByTagName("name").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray())
+            Assert.Equal({"a", "b", "c", "c"}, doc.GetElementsByTagName("name").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray())
+            Assert.Equal({"1", "2"}, doc.GetElementsByTagName("v").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray())
         End Using
     End Sub
 

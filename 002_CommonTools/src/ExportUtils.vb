@@ -66,12 +66,12 @@ Public Module ExportUtils
 
         ' The whole file is already in memory, so very large files need enough memory to hold
         ' them.
-        Dim os As System.IO.Stream = client.GetRequestStream()
+        Using os As System.IO.Stream = client.GetRequestStream()
         os.WriteTimeout = timeOut
         os.Write(file, 0, file.Length)
         ' Closing the request stream is what ends the FTP transfer.
         os.Close()
-        os.Dispose()
+        End Using
 
     End Sub
 
@@ -181,6 +181,7 @@ Public Module ExportUtils
         ' Returns without waiting, so the archive may still be being written when the caller
         ' continues.
         p = Process.Start(startInfo)
+        p.Dispose()
 
     End Sub
 
@@ -244,6 +245,7 @@ Public Module ExportUtils
         If Not gunZipProcess.HasExited Then
             gunZipProcess.Kill()
             gunZipProcess.WaitForExit()
+            gunZipProcess.Dispose()
             Throw New Exception("Process gunzip.exe did not finish its work")
         End If
         gunZipProcess.Dispose()
@@ -276,6 +278,7 @@ Public Module ExportUtils
         If Not gunZipProcess.HasExited Then
             gunZipProcess.Kill()
             gunZipProcess.WaitForExit()
+            gunZipProcess.Dispose()
             Throw New Exception("Process gunzip.exe did not finish its work")
         End If
         gunZipProcess.Dispose()

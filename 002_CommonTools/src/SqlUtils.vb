@@ -195,6 +195,7 @@ Public Module SqlUtils
         cnMySQL.Open()
 
         If (headers.Length <> vals.Length) Then
+            cnMySQL.Close()
             Throw New Exception("Error in length")
         End If
         Dim requete_SQL As String = "INSERT INTO " & tableName & " (" & String.Join(",", headers) & ") VALUES (" & String.Join(",", vals) & ")"

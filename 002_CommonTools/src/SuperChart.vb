@@ -197,17 +197,19 @@ Public Class SuperChart
                 PlotSurface2D2.Padding = 10
             End If
 
-            ' Vertical line at the current time, spanning the YAxis1 world range computed above,
-            ' so it must come after the axis ranges are set.
+            ' Vertical line at the current time, spanning the YAxis1 world range computed above
+            ' (YAxis2 when every series is on the right), so it must come after the axis ranges
+            ' are set.
             If NowLineShown Then
                 Dim tmp As New LinePlot
 
                 Dim XArray(1) As DateTime
                 Dim YArray(1) As Single
+                Dim YAxis As Axis = If(PlotSurface2D2.YAxis1, PlotSurface2D2.YAxis2)
                 XArray(0) = Now
                 XArray(1) = Now
-                YArray(0) = PlotSurface2D2.YAxis1.WorldMin
-                YArray(1) = PlotSurface2D2.YAxis1.WorldMax
+                YArray(0) = YAxis.WorldMin
+                YArray(1) = YAxis.WorldMax
 
                 tmp.AbscissaData = XArray
                 tmp.DataSource = YArray
@@ -318,11 +320,11 @@ Public Class SuperChart
 
         Dim ListOfAxis As New List(Of singleAxis)
         For Me0 = 0 To PlotSurface2D2.Drawables.Count - 1
-            Dim LinePlot As LinePlot
+            Dim LinePlot As Object = Nothing
             Try
-                ' The cast throws for drawables that are not a LinePlot, such as the Grid; the
-                ' exception is swallowed.
-                LinePlot = PlotSurface2D2.Drawables(Me0)
+                ' The series are step plots and the now line is a line plot. The cast throws for
+                ' other drawables, such as the Grid; the exception is swallowed.
+                If TypeOf PlotSurface2D2.Drawables(Me0) Is StepPlot Then LinePlot = CType(PlotSurface2D2.Drawables(Me0), StepPlot) Else LinePlot = CType(PlotSurface2D2.Drawables(Me0), LinePlot)
             Catch ex As Exception
             End Try
             If LinePlot IsNot Nothing Then

@@ -71,10 +71,11 @@ Public Module WeblogFunctions
             msg.Body = bodyText
 
             ' Instancie un nouveau SmtpClient
-            Dim client As New SmtpClient(Host, Port)
+            Using client As New SmtpClient(Host, Port)
 
             ' Envoie le message
             client.Send(msg)
+            End Using
 
             msg.Dispose()
 

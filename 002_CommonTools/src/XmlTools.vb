@@ -13,20 +13,22 @@ Public Module XmlTools
     ''' </summary>
     Public Sub openObjectFromXML(ByRef _obj As Object, ByVal fileName As String)
         ' --- Load the configuration file 
-        Dim myReader As New StreamReader(fileName)
+        Using myReader As New StreamReader(fileName)
         Dim mySerializer As XmlSerializer = New XmlSerializer(_obj.GetType())
 
         ' --- Reload the settings with the loaded values
         _obj = mySerializer.Deserialize(myReader)
         myReader.Close()
+        End Using
     End Sub
 
     Public Sub saveConfigToXML(ByVal fileName As String, ByVal myObject As Object)
-        Dim myWriter As New StreamWriter(fileName)
+        Using myWriter As New StreamWriter(fileName)
         Dim mySerializer As XmlSerializer = New XmlSerializer(myObject.GetType())
 
         mySerializer.Serialize(myWriter, myObject)
         myWriter.Close()
+        End Using
     End Sub
 
     ''' <summary>
@@ -49,8 +51,7 @@ Public Module XmlTools
     ''' <summary>
     ''' Rewrites the file so that the parents of the key elements appear in key order. There must be
     ''' at least one key element, and each one must have its own parent so that index k lines up in
-    ''' both lists. With duplicate keys, Exit For re-adds the first node for each copy, so that node
-    ''' appears twice and the other is lost.
+    ''' both lists. Nodes with duplicate keys each appear once, in their original order.
     ''' </summary>
     Public Sub sortXml(ByVal xmlDocSourceFile As String, ByVal xmlDocDestinationFile As String, ByVal elementToSortName As String)
         ' ---- Initialize the XmlDocument 
@@ -86,11 +87,13 @@ Public Module XmlTools
             myParentNode.RemoveChild(parentSortedXmlNList(j))
         Next
 
+        Dim placed As New List(Of Integer)
         For i = 0 To sortedList.Count - 1
             For k = 0 To myXmlNList.Count - 1
-                If myXmlNList(k).ChildNodes(0).Value = sortedList(i) Then
+                If myXmlNList(k).ChildNodes(0).Value = sortedList(i) AndAlso Not placed.Contains(k) Then
                     Dim importNode As XmlNode = xmlDocSorted.ImportNode(parentXmlNList(k), True)
                     myParentNode.AppendChild(importNode)
+                    placed.Add(k)
                     Exit For
                 End If
             Next

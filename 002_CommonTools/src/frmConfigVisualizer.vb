@@ -78,6 +78,8 @@ Public Class frmConfigVisualizer
     Private Sub initbag(ByRef mObject As Object)
         'Initails the custom class bag for the property grid
         MyOwnClassBag.Properties.Clear()
+        RemoveHandler MyOwnClassBag.GetValue, AddressOf MyOwnClassBag_GetValue
+        RemoveHandler MyOwnClassBag.SetValue, AddressOf MyOwnClassBag_SetValue
         AddHandler MyOwnClassBag.GetValue, AddressOf MyOwnClassBag_GetValue
         AddHandler MyOwnClassBag.SetValue, AddressOf MyOwnClassBag_SetValue
 

@@ -30,6 +30,11 @@ Public Class frmShowText
         End If
     End Sub
 
+    ' A form closed before the countdown ends releases its timer.
+    Private Sub releaseTimer() Handles Me.FormClosed
+        _timer.Dispose()
+    End Sub
+
     Private Sub closeForm() Handles _timer.Tick
         If _autoClose = True Then
             Me.Close()

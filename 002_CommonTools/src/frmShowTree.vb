@@ -77,7 +77,7 @@ Public Class frmShowTree
         ' Holds a reference, not a copy; edits to the source before pasting show in the pasted
         ' copy.
         copiedNode = TreeView1.SelectedNode
-        addLineToLog("Object '" & copiedNode.Parent.Text & ", " & copiedNode.Text & "' copied.")
+        addLineToLog("Object '" & copiedNode.Parent?.Text & ", " & copiedNode.Text & "' copied.")
     End Sub
 
 
@@ -246,12 +246,13 @@ Public Class frmShowTree
                 listOfCodes.Clear()
 
                 ' ouverture d'un stream xml
-                Dim xml As New System.IO.StreamReader(.FileName)
+                Using xml As New System.IO.StreamReader(.FileName)
                 Dim serializer As New Xml.Serialization.XmlSerializer(listOfCodes.GetType)
 
                 ' désérialisation de la configuration
                 listOfCodes = CType(serializer.Deserialize(xml), List(Of String))
                 xml.Close()
+                End Using
 
                 addLineToLog("Plot loaded (" & listOfCodes.Count & " elements, file = '" & dlg.FileName & "')")
 

@@ -52,7 +52,8 @@ Namespace NPlot
         Implements IDrawable
     End Class
 
-    Public Class LinePlot
+    ''' <summary>What line and step plots share: their data, label and pen.</summary>
+    Public Class BaseSequencePlot
         Implements IDrawable
         Public Property AbscissaData As Object
         Public Property DataSource As Object
@@ -92,9 +93,13 @@ Namespace NPlot
         End Function
     End Class
 
-    ''' <summary>A line plot drawn as steps: each value holds until the next abscissa.</summary>
+    Public Class LinePlot
+        Inherits BaseSequencePlot
+    End Class
+
+    ''' <summary>A plot drawn as steps: each value holds until the next abscissa.</summary>
     Public Class StepPlot
-        Inherits LinePlot
+        Inherits BaseSequencePlot
     End Class
 
     Public Class LegendBase

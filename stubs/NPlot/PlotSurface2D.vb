@@ -52,7 +52,7 @@ Namespace NPlot.Windows
         ''' <summary>Keeps the drawable and widens (or creates) the two axes it is drawn against.</summary>
         Public Sub Add(drawable As NPlot.IDrawable, xPosition As NPlot.PlotSurface2D.XAxisPosition, yPosition As NPlot.PlotSurface2D.YAxisPosition)
             mDrawables.Add(drawable) : mXPositions.Add(xPosition) : mYPositions.Add(yPosition)
-            Dim plot = TryCast(drawable, NPlot.LinePlot)
+            Dim plot = TryCast(drawable, NPlot.BaseSequencePlot)
             If plot Is Nothing Then Return
             Dim bottom = xPosition = NPlot.PlotSurface2D.XAxisPosition.Bottom
             Dim left = yPosition = NPlot.PlotSurface2D.YAxisPosition.Left
@@ -78,7 +78,7 @@ Namespace NPlot.Windows
             Dim area = New Rectangle(40 + Padding, 30 + Padding, Math.Max(1, Width - 80 - 2 * Padding), Math.Max(1, Height - 70 - 2 * Padding))
             g.DrawRectangle(Pens.Black, area)
             For i = 0 To mDrawables.Count - 1
-                Dim plot = TryCast(mDrawables(i), NPlot.LinePlot)
+                Dim plot = TryCast(mDrawables(i), NPlot.BaseSequencePlot)
                 If plot Is Nothing Then Continue For
                 Dim x = If(mXPositions(i) = NPlot.PlotSurface2D.XAxisPosition.Bottom, XAxis1, XAxis2)
                 Dim y = If(mYPositions(i) = NPlot.PlotSurface2D.YAxisPosition.Left, YAxis1, YAxis2)
