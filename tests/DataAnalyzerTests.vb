@@ -23,36 +23,18 @@ Public Class DataAnalyzerTests
             Dim db = NewDataBaseWithGroup(dir)
             Dim g = db.Groups.Find("OBS")
             Dim prefix = New DataManager().StringDater(T0, "Prévision LEPS du ")
-            g.DataSets.Add(Member(prefix & " 01", "A|22", "Qs", 1, 9, 2))
-            g.DataSets.Add(Member(prefix & " 02", "A|22", "Qs", 5, 4, 3))
-            Dim a = Analyzer(db)
-            a.NBMember = 2
-            a.DateStart = T0
-            a.DateEnd = T0
-            a.ListStations = New List(Of String) From {"A|22"}
-            Assert.Equal("OK", a.CompileDS())
-            Assert.Equal(New Single() {5, 4, 3}, g.DataSets.Find("Prévision LEPS 24h 01 A|22").Stations(0).Sensors(0).Values)
-            Assert.Equal(New Single() {1, 9, 2}, g.DataSets.Find("Prévision LEPS 24h 02 A|22").Stations(0).Sensors(0).Values)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub CompileDSRanksEqualPeaksOnceEach()
-        Using dir As New TempFolder
-            Dim db = NewDataBaseWithGroup(dir)
-            Dim g = db.Groups.Find("OBS")
-            Dim prefix = New DataManager().StringDater(T0, "Prévision LEPS du ")
             Dim a = Analyzer(db)
             a.NBMember = 3
             a.DateStart = T0
             a.DateEnd = T0
             a.ListStations = New List(Of String) From {"A|22"}
             Assert.Equal("Bad name for DS Base", a.CompileDS())
-            g.DataSets.Add(Member(prefix & " 01", "A|22", "Qs", 1, 5, 2))
-            g.DataSets.Add(Member(prefix & " 02", "A|22", "Qs", 5, 4, 3))
+            g.DataSets.Add(Member(prefix & " 01", "A|22", "Qs", 9, 1, 1))
+            g.DataSets.Add(Member(prefix & " 02", "A|22", "Qs", 1, 5, 2))
             Assert.Equal("Bad dataset name.", a.CompileDS())
-            g.DataSets.Add(Member(prefix & " 03", "A|22", "Qs", 9, 1, 1))
+            g.DataSets.Add(Member(prefix & " 03", "A|22", "Qs", 5, 4, 3))
             Assert.Equal("OK", a.CompileDS())
+            Assert.Equal(New Single() {1, 5, 2}, g.DataSets.Find("Prévision LEPS 24h 01 A|22").Stations(0).Sensors(0).Values)
             Assert.Equal(New Single() {5, 4, 3}, g.DataSets.Find("Prévision LEPS 24h 02 A|22").Stations(0).Sensors(0).Values)
             Assert.Equal(New Single() {9, 1, 1}, g.DataSets.Find("Prévision LEPS 24h 03 A|22").Stations(0).Sensors(0).Values)
             a.Group = "NONE"
