@@ -12,14 +12,19 @@ Public Class StochasticTests
         Return ds
     End Function
 
+    ''' <summary>A one-scenario generator from 2030-01-01 to dateEnd, with a correction row (factor 1.5, offset 2) for each day named.</summary>
+    Private Shared Function Generator(ByVal db As DataBase, ByVal dir As TempFolder, ByVal dateEnd As Date, ByVal ParamArray correctedDays() As String) As StochasticGenerator
+        File.WriteAllLines(dir.File("Sion.txt"), {"date" & vbTab & "p" & vbTab & "t"}.Concat(correctedDays.Select(Function(d) d & vbTab & "1.5" & vbTab & "2")))
+        Return New StochasticGenerator With {.BD = db, .GrName = "OBS", .DSName = "Ref", .FolderName = dir.Path, .NumCorDays = 3, .NumCorMonth = 1, .NumScenario = 1, .ScenarioName = "Scen",
+            .DateStart = New Date(2030, 1, 1), .DateEnd = dateEnd, .DateStartRef = New Date(2000, 1, 1), .DateEndRef = New Date(2000, 12, 31)}
+    End Function
+
     <Fact>
     Public Sub ScenarioTakesReferenceDaysWithTheStationCorrections()
         Using dir As New TempFolder
             Dim db = NewDataBaseWithGroup(dir)
             Reference(db, New Date(2000, 1, 1), 60 * 24)
-            File.WriteAllLines(dir.File("Sion.txt"), {"date" & vbTab & "p" & vbTab & "t", "01.01.2030" & vbTab & "1.5" & vbTab & "2", "02.01.2030" & vbTab & "1.5" & vbTab & "2"})
-            Dim gen As New StochasticGenerator With {.BD = db, .GrName = "OBS", .DSName = "Ref", .FolderName = dir.Path, .NumCorDays = 3, .NumCorMonth = 1, .NumScenario = 1, .ScenarioName = "Scen",
-                .DateStart = New Date(2030, 1, 1), .DateEnd = New Date(2030, 1, 2), .DateStartRef = New Date(2000, 1, 1), .DateEndRef = New Date(2000, 12, 31)}
+            Dim gen = Generator(db, dir, New Date(2030, 1, 2), "01.01.2030", "02.01.2030")
             Assert.Equal("fertig!", gen.Climate_Generetor_Stochastic())
             Dim st = db.FindDataSet("OBS;1 Scen").Stations(0)
             Assert.Equal(New Date(2030, 1, 1), st.Sensors.Find("T").FirstTime)
@@ -35,9 +40,8 @@ Public Class StochasticTests
         Using dir As New TempFolder
             Dim db = NewDataBaseWithGroup(dir)
             Reference(db, New Date(2000, 1, 1), 60 * 24)
-            File.WriteAllLines(dir.File("Sion.txt"), {"date" & vbTab & "p" & vbTab & "t", "02.01.2030" & vbTab & "1.5" & vbTab & "2"})
-            Dim gen As New StochasticGenerator With {.BD = db, .GrName = "NONE", .DSName = "Ref", .FolderName = dir.Path, .NumCorDays = 3, .NumCorMonth = 1, .NumScenario = 1, .ScenarioName = "Scen",
-                .DateStart = New Date(2030, 1, 1), .DateEnd = New Date(2030, 1, 3), .DateStartRef = New Date(2000, 1, 1), .DateEndRef = New Date(2000, 12, 31)}
+            Dim gen = Generator(db, dir, New Date(2030, 1, 3), "02.01.2030")
+            gen.GrName = "NONE"
             Using New DialogAnswerer("OK")
                 Assert.Equal("Bad Group name", gen.Climate_Generetor_Stochastic())
             End Using

@@ -324,7 +324,7 @@ Public Class SuperChart
             Try
                 ' The series are step plots and the now line is a line plot. The cast throws for
                 ' other drawables, such as the Grid; the exception is swallowed.
-                If TypeOf PlotSurface2D2.Drawables(Me0) Is StepPlot Then LinePlot = CType(PlotSurface2D2.Drawables(Me0), StepPlot) Else LinePlot = CType(PlotSurface2D2.Drawables(Me0), LinePlot)
+                If TypeOf PlotSurface2D2.Drawables(Me0) Is StepPlot Then LinePlot = PlotSurface2D2.Drawables(Me0) Else LinePlot = CType(PlotSurface2D2.Drawables(Me0), LinePlot)
             Catch ex As Exception
             End Try
             If LinePlot IsNot Nothing Then
