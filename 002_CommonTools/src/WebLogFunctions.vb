@@ -54,32 +54,31 @@ Public Module WeblogFunctions
     Public Sub SendEmail(ByVal bodyText As String, ByVal AllMailAdress() As String, ByVal Host As String, ByVal Port As String)
 
         ' ---- envois d'un courrier électronique pour rendre compte du problème
-        Dim msg As New MailMessage
-        Dim addressFrom As New MailAddress("auto-reply@mailer.example", "Routing System")
+        Using msg As New MailMessage
+            Dim addressFrom As New MailAddress("auto-reply@mailer.example", "Routing System")
 
-        msg.From = addressFrom
+            msg.From = addressFrom
 
-        If AllMailAdress.Length > 0 Then
-            For i = 0 To AllMailAdress.Length - 1
-                Dim addressTo As New MailAddress(AllMailAdress(i))
-                msg.To.Add(addressTo)
-            Next
+            If AllMailAdress.Length > 0 Then
+                For i = 0 To AllMailAdress.Length - 1
+                    Dim addressTo As New MailAddress(AllMailAdress(i))
+                    msg.To.Add(addressTo)
+                Next
 
-            ' Définis l'objet du courrier
-            msg.Subject = "error report"
-            ' Définis le corps du courrier
-            msg.Body = bodyText
+                ' Définis l'objet du courrier
+                msg.Subject = "error report"
+                ' Définis le corps du courrier
+                msg.Body = bodyText
 
-            ' Instancie un nouveau SmtpClient
-            Using client As New SmtpClient(Host, Port)
+                ' Instancie un nouveau SmtpClient
+                Using client As New SmtpClient(Host, Port)
 
-            ' Envoie le message
-            client.Send(msg)
-            End Using
+                    ' Envoie le message
+                    client.Send(msg)
+                End Using
 
-            msg.Dispose()
-
-        End If
+            End If
+        End Using
 
     End Sub
 

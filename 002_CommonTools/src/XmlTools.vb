@@ -14,20 +14,24 @@ Public Module XmlTools
     Public Sub openObjectFromXML(ByRef _obj As Object, ByVal fileName As String)
         ' --- Load the configuration file 
         Using myReader As New StreamReader(fileName)
-        Dim mySerializer As XmlSerializer = New XmlSerializer(_obj.GetType())
+            Dim mySerializer As XmlSerializer = New XmlSerializer(_obj.GetType())
 
-        ' --- Reload the settings with the loaded values
-        _obj = mySerializer.Deserialize(myReader)
-        myReader.Close()
+            ' --- Reload the settings with the loaded values
+            _obj = mySerializer.Deserialize(myReader)
+            myReader.Close()
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The object is serialized in memory first, so a failed serialization leaves the file as it was.
+    ''' </summary>
     Public Sub saveConfigToXML(ByVal fileName As String, ByVal myObject As Object)
-        Using myWriter As New StreamWriter(fileName)
-        Dim mySerializer As XmlSerializer = New XmlSerializer(myObject.GetType())
+        Using myBuffer As New MemoryStream, myWriter As New StreamWriter(myBuffer)
+            Dim mySerializer As XmlSerializer = New XmlSerializer(myObject.GetType())
 
-        mySerializer.Serialize(myWriter, myObject)
-        myWriter.Close()
+            mySerializer.Serialize(myWriter, myObject)
+            myWriter.Close()
+            File.WriteAllBytes(fileName, myBuffer.ToArray())
         End Using
     End Sub
 
