@@ -89,7 +89,7 @@ Public Class ShowTreeTests
     ''' <summary>Right-clicks the node as a user would, then picks the context-menu entry.</summary>
     Private Shared Sub Menu(ByVal frm As frmShowTree, ByVal node As TreeNode, ByVal entry As String)
         Dim bounds = node.Bounds
-        Dim handler = GetType(frmShowTree).GetMethod("listView1_MouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim handler = GetType(frmShowTree).GetMethod("TreeView1_MouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         handler.Invoke(frm, {frm.TreeView1, New MouseEventArgs(MouseButtons.Right, 1, bounds.X + 2, bounds.Y + 2, 0)})
         Dim strip = CType(GetType(frmShowTree).GetField("_ContextMenuStrip1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm), ContextMenuStrip)
         strip.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = entry).PerformClick()

@@ -67,10 +67,10 @@ Public Module ExportUtils
         ' The whole file is already in memory, so very large files need enough memory to hold
         ' them.
         Using os As System.IO.Stream = client.GetRequestStream()
-        os.WriteTimeout = timeOut
-        os.Write(file, 0, file.Length)
-        ' Closing the request stream is what ends the FTP transfer.
-        os.Close()
+            os.WriteTimeout = timeOut
+            os.Write(file, 0, file.Length)
+            ' Closing the request stream is what ends the FTP transfer.
+            os.Close()
         End Using
 
     End Sub
@@ -177,7 +177,7 @@ Public Module ExportUtils
         ' relative name is resolved against directoryToCompress.
         startInfo.Arguments = destinationZipFileName + " *.*"
         startInfo.WindowStyle = ProcessWindowStyle.Hidden
-        Dim p As New Process
+        Dim p As Process
         ' Returns without waiting, so the archive may still be being written when the caller
         ' continues.
         p = Process.Start(startInfo)

@@ -215,7 +215,6 @@ Public Module GeoFunction
         If (singleCOS(Longitude_vraie_soleil * singlePI / 180) > 0 And singleSIN(Longitude_vraie_soleil * singlePI / 180) < 0) Then
             ISOLEILaves = ISOLEILaves + 24
         End If
-        ISOLEILaves = ISOLEILaves
         Return ISOLEILaves
     End Function
 
@@ -240,7 +239,6 @@ Public Module GeoFunction
         Obliquite_ecliptique = 23.439F - 0.00000036F * Jour_nouveau
 
         DSOLAvant = singleASIN(singleSIN(Obliquite_ecliptique * singlePI / 180) * singleSIN(Longitude_vraie_soleil * singlePI / 180))
-        DSOLAvant = DSOLAvant
         Return DSOLAvant
     End Function
 
@@ -331,8 +329,7 @@ Public Module GeoFunction
     End Function
 
     Public Function SunHeight(Lat As Single, Dec As Single, HourAngle As Single) As Single
-        Dim Sheight As Single = singleASIN(singleSIN(Dec) * singleSIN(Lat) - singleCOS(Dec) * singleCOS(Lat) * singleCOS(HourAngle))
-        Return Sheight
+        Return singleASIN(singleSIN(Dec) * singleSIN(Lat) - singleCOS(Dec) * singleCOS(Lat) * singleCOS(HourAngle))
     End Function
 
     Public Function Azimuth(Dec As Single, HourAngle As Single, SunHeight As Single, Lat As Single) As Single
@@ -445,108 +442,107 @@ Public Module GeoFunction
         ''' Repose on la relation de Theta critique et Re_number
         ''' </summary>
         Sub EvaluateSuspensionCriteria(ByVal Re As Single, ByVal Theta As Single)
-            Dim ReSelect As Single = Re
-            If ReSelect < 0.2F Then
+            If Re < 0.2F Then
                 If Theta < 0.6F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.6F
-            ElseIf ReSelect < 0.3F Then
+            ElseIf Re < 0.3F Then
                 If Theta < 0.35F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.35F
-            ElseIf ReSelect < 0.4F Then
+            ElseIf Re < 0.4F Then
                 If Theta < 0.28F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.28F
-            ElseIf ReSelect < 0.5F Then
+            ElseIf Re < 0.5F Then
                 If Theta < 0.22F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.22F
-            ElseIf ReSelect < 0.6F Then
+            ElseIf Re < 0.6F Then
                 If Theta < 0.18F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.18F
-            ElseIf ReSelect < 0.8F Then
+            ElseIf Re < 0.8F Then
                 If Theta < 0.15F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.15F
-            ElseIf ReSelect < 1.0F Then
+            ElseIf Re < 1.0F Then
                 If Theta < 0.11F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.11F
-            ElseIf ReSelect < 2.0F Then
+            ElseIf Re < 2.0F Then
                 If Theta < 0.06F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.06F
-            ElseIf ReSelect < 3.0F Then
+            ElseIf Re < 3.0F Then
                 If Theta < 0.045F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.045F
-            ElseIf ReSelect < 4.0F Then
+            ElseIf Re < 4.0F Then
                 If Theta < 0.04F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.04F
-            ElseIf ReSelect < 5.0F Then
+            ElseIf Re < 5.0F Then
                 If Theta < 0.06F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.06F
-            ElseIf ReSelect < 6.0F Then
+            ElseIf Re < 6.0F Then
                 If Theta < 0.08F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.08F
-            ElseIf ReSelect < 7.0F Then
+            ElseIf Re < 7.0F Then
                 If Theta < 0.1F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.1F
-            ElseIf ReSelect < 8.0F Then
+            ElseIf Re < 8.0F Then
                 If Theta < 0.13F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.13F
-            ElseIf ReSelect < 9.0F Then
+            ElseIf Re < 9.0F Then
                 If Theta < 0.17F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.17F
-            ElseIf ReSelect < 10.0F Then
+            ElseIf Re < 10.0F Then
                 If Theta < 0.18F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.18F
-            ElseIf ReSelect < 15.0F Then
+            ElseIf Re < 15.0F Then
                 If Theta < 0.25F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.25F
-            ElseIf ReSelect < 20.0F Then
+            ElseIf Re < 20.0F Then
                 If Theta < 0.4F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.4F
-            ElseIf ReSelect < 30.0F Then
+            ElseIf Re < 30.0F Then
                 If Theta < 0.6F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.6F
-            ElseIf ReSelect < 40.0F Then
+            ElseIf Re < 40.0F Then
                 If Theta < 0.7F Then
                     isSuspension = False
                 End If
                 ThetaCr = 0.7F
-            ElseIf ReSelect < 100.0F Then
+            ElseIf Re < 100.0F Then
                 If Theta < 0.8F Then
                     isSuspension = False
                 End If

@@ -5,8 +5,8 @@ Imports MySql.Data.MySqlClient
 Public Module SqlUtils
 
     Public Function getAppSid(ByVal appName As String) As String
-        Dim appSid = ConfigurationManager.AppSettings("FontoConnectionString")
-        Dim cnMySQL As MySqlConnection = createConnection(appSid)
+        Dim connectString = ConfigurationManager.AppSettings("FontoConnectionString")
+        Dim cnMySQL As MySqlConnection = createConnection(connectString)
         cnMySQL.Open()
 
         ' Create a SQL command:
@@ -49,7 +49,7 @@ Public Module SqlUtils
                 Continue For
             End If
 
-            vals = New String() {values(index)(0), CC(values(index)(1)), CC(values(index)(2)), CC(values(index)(3))}
+            vals = New String() {values(index)(0), truncateToColumnLength(values(index)(1)), truncateToColumnLength(values(index)(2)), truncateToColumnLength(values(index)(3))}
 
             Dim cnMySQL As MySqlConnection = createConnection(connectString)
             cnMySQL.Open()
@@ -70,8 +70,8 @@ Public Module SqlUtils
 
     Public Function readAllPilotVariables(ByVal appName As String, ByVal pilotName As String) As Dictionary(Of String, List(Of String))
 
-        Dim appSid = ConfigurationManager.AppSettings("FontoConnectionString")
-        Dim cnMySQL As MySqlConnection = createConnection(appSid)
+        Dim connectString = ConfigurationManager.AppSettings("FontoConnectionString")
+        Dim cnMySQL As MySqlConnection = createConnection(connectString)
         cnMySQL.Open()
 
         ' Create a SQL command:
@@ -106,8 +106,8 @@ Public Module SqlUtils
 
 
     Public Function readRegulationValues(ByVal execution_SID As Integer, ByVal station As String) As Dictionary(Of Date, Single)
-        Dim appSid = ConfigurationManager.AppSettings("FontoConnectionString")
-        Dim cnMySQL As MySqlConnection = createConnection(appSid)
+        Dim connectString = ConfigurationManager.AppSettings("FontoConnectionString")
+        Dim cnMySQL As MySqlConnection = createConnection(connectString)
         cnMySQL.Open()
         Dim selectSQL As String = "select * from regulation_values where execution_SID=" & execution_SID & " and station=@station order by time"
         Dim cmdMySQL As New MySqlCommand(selectSQL, cnMySQL)
@@ -116,9 +116,9 @@ Public Module SqlUtils
 
         Dim regulations_dic As Dictionary(Of Date, Single) = New Dictionary(Of Date, Single)
         While drMySQL.Read()
-            Dim strTime As Date = drMySQL("time")
+            Dim regulationTime As Date = drMySQL("time")
             Dim mValue As Single = drMySQL("value")
-            regulations_dic.Add(strTime, mValue)
+            regulations_dic.Add(regulationTime, mValue)
         End While
         drMySQL.Close()
         drMySQL = Nothing
@@ -129,8 +129,8 @@ Public Module SqlUtils
 
 
     Public Function readRegulationStations(ByVal execution_SID As Integer) As List(Of String)
-        Dim appSid = ConfigurationManager.AppSettings("FontoConnectionString")
-        Dim cnMySQL As MySqlConnection = createConnection(appSid)
+        Dim connectString = ConfigurationManager.AppSettings("FontoConnectionString")
+        Dim cnMySQL As MySqlConnection = createConnection(connectString)
         cnMySQL.Open()
         Dim selectSQL As String = "SELECT station FROM regulation_values WHERE execution_SID=" & execution_SID & " GROUP BY station"
         Dim cmdMySQL As New MySqlCommand(selectSQL, cnMySQL)
@@ -150,8 +150,8 @@ Public Module SqlUtils
 
 
     Public Function deleteRegulations(ByVal execution_SID As Integer) As Boolean
-        Dim appSid = ConfigurationManager.AppSettings("FontoConnectionString")
-        Dim cnMySQL As MySqlConnection = createConnection(appSid)
+        Dim connectString = ConfigurationManager.AppSettings("FontoConnectionString")
+        Dim cnMySQL As MySqlConnection = createConnection(connectString)
         cnMySQL.Open()
         Dim deleteSQL As String = "DELETE FROM regulation_values WHERE execution_SID=" & execution_SID & ""
         Dim cmdMySQL As New MySqlCommand(deleteSQL, cnMySQL)
@@ -168,7 +168,7 @@ Public Module SqlUtils
         drMySQL.Close()
     End Sub
 
-    Private Function CC(ByVal input As String) As String
+    Private Function truncateToColumnLength(ByVal input As String) As String
         Dim max_length = 512 - 1
         Dim Input_max_length = max_length - 3
         If (input.Length > max_length) Then
@@ -179,7 +179,6 @@ Public Module SqlUtils
 
 
     Private Function createConnection(ByVal connectString As String) As MySqlConnection
-        Dim adapter As MySqlDataAdapter = New MySqlDataAdapter
         Dim Connection = New MySqlConnection()
         Connection.ConnectionString = connectString
 

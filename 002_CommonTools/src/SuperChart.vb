@@ -81,8 +81,6 @@ Public Class SuperChart
 
             PlotSurface2D2.Clear()
 
-            Dim dst As New IO.MemoryStream
-
             Dim TitleFont As New Font("Arial", 12)
             Dim AxisLabelFont As New Font("Arial", 12)
             Dim AxisNumbersFont As New Font("Arial", 12)
@@ -101,26 +99,26 @@ Public Class SuperChart
                 If mListOfSeries(i).Visible Then
 
                     ' WORK AROUND BECAUSE OF AN ERROR WITH DYNAMIC SERIES
-                    Dim tmp2 As New StepPlot
+                    Dim seriesPlot As New StepPlot
 
                     ' X and Y are read as parallel arrays, one date per value.
-                    tmp2.AbscissaData = mListOfSeries(i).X
-                    tmp2.DataSource = mListOfSeries(i).Y
+                    seriesPlot.AbscissaData = mListOfSeries(i).X
+                    seriesPlot.DataSource = mListOfSeries(i).Y
 
-                    tmp2.Color = mListOfSeries(i).Color
-                    tmp2.Label = mListOfSeries(i).Name
-                    tmp2.Pen.DashStyle = mListOfSeries(i).DashStyle
-                    tmp2.Pen.StartCap = Drawing2D.LineCap.Round
-                    tmp2.Pen.Width = mListOfSeries(i).Size
+                    seriesPlot.Color = mListOfSeries(i).Color
+                    seriesPlot.Label = mListOfSeries(i).Name
+                    seriesPlot.Pen.DashStyle = mListOfSeries(i).DashStyle
+                    seriesPlot.Pen.StartCap = Drawing2D.LineCap.Round
+                    seriesPlot.Pen.Width = mListOfSeries(i).Size
 
                     If mListOfSeries(i).IsLeftOrRight = LeftOrRight.LeftAxis Then
 
                         ' A series on the top X axis gets a reversed Y axis, so its bars hang down
                         ' from the top edge.
                         If mListOfSeries(i).IsTopOrBottom = TopOrBottom.BottomAxis Then
-                            PlotSurface2D2.Add(tmp2, NPlot.PlotSurface2D.XAxisPosition.Bottom, NPlot.PlotSurface2D.YAxisPosition.Left)
+                            PlotSurface2D2.Add(seriesPlot, NPlot.PlotSurface2D.XAxisPosition.Bottom, NPlot.PlotSurface2D.YAxisPosition.Left)
                         Else
-                            PlotSurface2D2.Add(tmp2, NPlot.PlotSurface2D.XAxisPosition.Top, NPlot.PlotSurface2D.YAxisPosition.Left)
+                            PlotSurface2D2.Add(seriesPlot, NPlot.PlotSurface2D.XAxisPosition.Top, NPlot.PlotSurface2D.YAxisPosition.Left)
                         End If
 
 
@@ -137,9 +135,9 @@ Public Class SuperChart
                         End If
                     Else
                         If mListOfSeries(i).IsTopOrBottom = TopOrBottom.BottomAxis Then
-                            PlotSurface2D2.Add(tmp2, NPlot.PlotSurface2D.XAxisPosition.Bottom, NPlot.PlotSurface2D.YAxisPosition.Right)
+                            PlotSurface2D2.Add(seriesPlot, NPlot.PlotSurface2D.XAxisPosition.Bottom, NPlot.PlotSurface2D.YAxisPosition.Right)
                         Else
-                            PlotSurface2D2.Add(tmp2, NPlot.PlotSurface2D.XAxisPosition.Top, NPlot.PlotSurface2D.YAxisPosition.Right)
+                            PlotSurface2D2.Add(seriesPlot, NPlot.PlotSurface2D.XAxisPosition.Top, NPlot.PlotSurface2D.YAxisPosition.Right)
                         End If
 
                         PlotSurface2D2.YAxis2.Label = mListOfSeries(i).Units
@@ -201,7 +199,7 @@ Public Class SuperChart
             ' (YAxis2 when every series is on the right), so it must come after the axis ranges
             ' are set.
             If NowLineShown Then
-                Dim tmp As New LinePlot
+                Dim nowLine As New LinePlot
 
                 Dim XArray(1) As DateTime
                 Dim YArray(1) As Single
@@ -211,15 +209,15 @@ Public Class SuperChart
                 YArray(0) = YAxis.WorldMin
                 YArray(1) = YAxis.WorldMax
 
-                tmp.AbscissaData = XArray
-                tmp.DataSource = YArray
+                nowLine.AbscissaData = XArray
+                nowLine.DataSource = YArray
 
-                tmp.Color = Color.Gray
-                tmp.Label = "Now"
-                tmp.Pen.DashStyle = System.Drawing.Drawing2D.DashStyle.Solid
-                tmp.Pen.StartCap = System.Drawing.Drawing2D.LineCap.Round
-                tmp.Pen.Width = 2
-                PlotSurface2D2.Add(tmp)
+                nowLine.Color = Color.Gray
+                nowLine.Label = "Now"
+                nowLine.Pen.DashStyle = System.Drawing.Drawing2D.DashStyle.Solid
+                nowLine.Pen.StartCap = System.Drawing.Drawing2D.LineCap.Round
+                nowLine.Pen.Width = 2
+                PlotSurface2D2.Add(nowLine)
 
             End If
 
@@ -275,7 +273,7 @@ Public Class SuperChart
     ''' Toggles the legend on the current plot without replotting, which keeps the zoom; ShowLegend
     ''' also decides the legend on the next DoPlot.
     ''' </summary>
-    Private Sub chkShowLegend_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLegend.Click
+    Private Sub btnLegend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLegend.Click
         ShowLegend = Not ShowLegend
         If ShowLegend Then
             PlotSurface2D2.Padding = 10
@@ -296,7 +294,7 @@ Public Class SuperChart
         PlotSurface2D2.Refresh()
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnHide.Click
+    Private Sub btnHide_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnHide.Click
         If Not HiddenOptions Then
             ' 29 pixels leaves only btnHide visible, so the toolbar can be opened again.
             gbxOptions.Width = 29
@@ -319,26 +317,26 @@ Public Class SuperChart
         Cursor.Current = Cursors.WaitCursor
 
         Dim ListOfAxis As New List(Of singleAxis)
-        For Me0 = 0 To PlotSurface2D2.Drawables.Count - 1
-            Dim LinePlot As Object = Nothing
+        For i = 0 To PlotSurface2D2.Drawables.Count - 1
+            Dim plot As Object = Nothing
             Try
                 ' The series are step plots and the now line is a line plot. The cast throws for
                 ' other drawables, such as the Grid; the exception is swallowed.
-                If TypeOf PlotSurface2D2.Drawables(Me0) Is StepPlot Then LinePlot = PlotSurface2D2.Drawables(Me0) Else LinePlot = CType(PlotSurface2D2.Drawables(Me0), LinePlot)
+                If TypeOf PlotSurface2D2.Drawables(i) Is StepPlot Then plot = PlotSurface2D2.Drawables(i) Else plot = CType(PlotSurface2D2.Drawables(i), LinePlot)
             Catch ex As Exception
             End Try
-            If LinePlot IsNot Nothing Then
+            If plot IsNot Nothing Then
 
-                Dim xAxis As Axis = LinePlot.SuggestXAxis()
-                Dim yAxis As Axis = LinePlot.SuggestYAxis()
+                Dim xAxis As Axis = plot.SuggestXAxis()
+                Dim yAxis As Axis = plot.SuggestYAxis()
 
                 Dim rect As New RectangleD(xAxis.WorldMin, yAxis.WorldMin, xAxis.WorldMax - xAxis.WorldMin, yAxis.WorldMax - yAxis.WorldMin)
-                Dim XArray As Array = LinePlot.AbscissaData
-                Dim YArray As Array = LinePlot.DataSource
+                Dim XArray As Array = plot.AbscissaData
+                Dim YArray As Array = plot.DataSource
 
                 ' The X axis bounds are stored as DateTime binary values, so they are converted
                 ' back before being handed over as the date range.
-                ListOfAxis.Add(New singleAxis(LinePlot.Label, XArray, YArray, DateTime.FromBinary(PlotSurface2D2.XAxis1.WorldMin), DateTime.FromBinary(PlotSurface2D2.XAxis1.WorldMax)))
+                ListOfAxis.Add(New singleAxis(plot.Label, XArray, YArray, DateTime.FromBinary(PlotSurface2D2.XAxis1.WorldMin), DateTime.FromBinary(PlotSurface2D2.XAxis1.WorldMax)))
             End If
 
         Next
@@ -346,8 +344,8 @@ Public Class SuperChart
 
         Dim dst As New System.Text.StringBuilder()
         dst.Append("Date" & vbTab)
-        For Me0 = 0 To ListOfAxis.Count - 1
-            dst.Append(ListOfAxis.Item(Me0).Name & vbTab)
+        For i = 0 To ListOfAxis.Count - 1
+            dst.Append(ListOfAxis.Item(i).Name & vbTab)
         Next
         dst.Append(vbCrLf)
 

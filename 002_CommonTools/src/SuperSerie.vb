@@ -2,7 +2,6 @@ Imports System
 Imports System.Drawing.Drawing2D
 Imports System.Drawing
 Imports NPlot
-Imports NPlot.Bitmap
 
 ''' <summary>
 ''' One chart series: date X values, single Y values, the axis sides it uses and its drawing style.

@@ -8,7 +8,7 @@ Public Module TextTools
     ''' list2 must not be empty, because Max throws on an empty list.
     ''' </summary>
     Public Function matchLists(ByVal list1 As List(Of String), ByVal list2 As List(Of String)) As List(Of String)
-        Dim matchingListsOfGirolle As New List(Of String)
+        Dim matchingList As New List(Of String)
         For i = 0 To list1.Count - 1
             ' --- Create the list of similarity values corresponding to list1(i)
 
@@ -26,12 +26,12 @@ Public Module TextTools
             Dim index As Integer = simList.IndexOf(closest)
 
             ' --- Add this to the matching list
-            matchingListsOfGirolle.Add(list2(index))
+            matchingList.Add(list2(index))
             simList.Clear()
             simList = Nothing
         Next
 
-        Return matchingListsOfGirolle
+        Return matchingList
     End Function
 
     ''' <summary>

@@ -9,17 +9,17 @@ Public Module WeblogFunctions
     ''' gives 150.
     ''' </summary>
     Public Function GetMemory() As Single
-        Dim NotepadProcess As New Process
+        Dim currentProcess As Process
         Dim mem As Single
 
         ' ---- Get the current process
-        NotepadProcess = Process.GetCurrentProcess()
+        currentProcess = Process.GetCurrentProcess()
         ' ---- Compute the WorkingSet64 value in MB
-        mem = NotepadProcess.WorkingSet64 / (1024 * 1024)
+        mem = currentProcess.WorkingSet64 / (1024 * 1024)
         ' ---- Close the Process object
-        NotepadProcess.Close()
+        currentProcess.Close()
         ' ---- Release the Process object
-        NotepadProcess.Dispose()
+        currentProcess.Dispose()
 
         Return mem
     End Function

@@ -1,6 +1,5 @@
 Public Class frmCountDown
     Public Sub New(ByVal NumSeconds As Integer)
-        Dim Delay = -1
         InitializeComponent()
         ' NumSeconds must be 0 or more. Each 1000 ms tick subtracts one, and the form closes on
         ' the tick after reaching 0. For example, 5 closes after about 6 s.

@@ -21,7 +21,7 @@ Public Class frmShowTree
     ''' Selects the clicked node first so every menu handler acts on it through SelectedNode. The
     ''' menu is rebuilt on each right-click, so a change to resultsMode shows on the next one.
     ''' </summary>
-    Private Sub listView1_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles TreeView1.MouseClick
+    Private Sub TreeView1_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles TreeView1.MouseClick
         If e.Button = Windows.Forms.MouseButtons.Right Then
             Dim nodeRightClicked As TreeNode = TreeView1.GetNodeAt(e.X, e.Y)
             If nodeRightClicked Is Nothing Then Exit Sub
@@ -97,12 +97,12 @@ Public Class frmShowTree
     End Sub
 
     ''' <summary>
-    ''' Indents each line with one tab per depth level: nom holds depth+1 empty entries, so depth 2
+    ''' Indents each line with one tab per depth level: emptyEntries holds depth+1 entries, so depth 2
     ''' joins three empties into two tabs.
     ''' </summary>
     Private Sub parcourNodes(ByVal treeNode As TreeNode, ByRef stringBuilder As System.Text.StringBuilder, ByVal depth As Integer)
-        Dim nom(depth) As String
-        stringBuilder.Append(String.Join(vbTab, nom))
+        Dim emptyEntries(depth) As String
+        stringBuilder.Append(String.Join(vbTab, emptyEntries))
 
         stringBuilder.Append(treeNode.Text + vbCrLf)
 
@@ -247,11 +247,11 @@ Public Class frmShowTree
 
                 ' ouverture d'un stream xml
                 Using xml As New System.IO.StreamReader(.FileName)
-                Dim serializer As New Xml.Serialization.XmlSerializer(listOfCodes.GetType)
+                    Dim serializer As New Xml.Serialization.XmlSerializer(listOfCodes.GetType)
 
-                ' désérialisation de la configuration
-                listOfCodes = CType(serializer.Deserialize(xml), List(Of String))
-                xml.Close()
+                    ' désérialisation de la configuration
+                    listOfCodes = CType(serializer.Deserialize(xml), List(Of String))
+                    xml.Close()
                 End Using
 
                 addLineToLog("Plot loaded (" & listOfCodes.Count & " elements, file = '" & dlg.FileName & "')")
