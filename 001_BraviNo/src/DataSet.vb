@@ -60,12 +60,6 @@ Public Class DataSet
     ''' </summary>
     Public Sub sql_insertOrUpdateInfo(writing As Boolean)
 
-        Dim AppName As String = Groupe.DataBase.Description
-        Dim GroupName As String = Groupe.Name
-        Dim DatasetFullName As String = Description
-        Dim VelraroPath As String = Groupe.DataBase.FileName
-
-
         Dim dEl As SqlEngine.Models.sqlDatasetElement = sql_getOrCreateDatasetElement(writing)
 
 
@@ -83,12 +77,6 @@ Public Class DataSet
     ''' returns true if it's writing, else returns false
     ''' </summary>
     Public Function sql_DatasetElementIsOccupied(occupyElementIfFree As Boolean) As Boolean
-
-        Dim AppName As String = Groupe.DataBase.Description
-        Dim GroupName As String = Groupe.Name
-        Dim DatasetFullName As String = Description
-        Dim VelraroPath As String = Groupe.DataBase.FileName
-
 
         ' Passing False means a record created by this lookup starts out free.
         Dim dEl As SqlEngine.Models.sqlDatasetElement = sql_getOrCreateDatasetElement(writing:=False)
@@ -284,11 +272,11 @@ Public Class DataSet
     Public Sub Merge(ByVal DS As DataSet)
 
 
-        Dim frmTest As New frmSuivi
+        Dim frmProgress As New frmSuivi
         If Not isModeConsole Then
-            frmTest.ProgressBar1.Maximum = 100
+            frmProgress.ProgressBar1.Maximum = 100
             Application.DoEvents()
-            frmTest.Show()
+            frmProgress.Show()
         End If
 
         Try
@@ -310,12 +298,12 @@ Public Class DataSet
 
 
                         If Not isModeConsole Then
-                            frmTest.Title = "Merging : " & Description & " " & String.Format("{0:0.0%}", cnter / (DS.Stations.Count + 1)) & MemStatus()
-                            frmTest.ProgressBar1.Value = percent
+                            frmProgress.Title = "Merging : " & Description & " " & String.Format("{0:0.0%}", cnter / (DS.Stations.Count + 1)) & MemStatus()
+                            frmProgress.ProgressBar1.Value = percent
                             cnter += 1
 
                             Application.DoEvents()
-                            frmTest.Refresh()
+                            frmProgress.Refresh()
                         End If
 
                         Dim dStation As Station
@@ -439,14 +427,14 @@ Public Class DataSet
                                         ' 5.
                                         Num = CInt(sensor.LastTime.Subtract(MaxStart.FirstTime).TotalSeconds / sensor.TimeStep) + 1 - Start
 
-                                        Dim totemstart As Integer = 0
+                                        Dim incomingOffset As Integer = 0
 
-                                        ' totemstart turns a slot index into an index in
+                                        ' incomingOffset turns a slot index into an index in
                                         ' sensor.Values. When dSensor starts first, slot Start
                                         ' maps to sensor.Values(0). When the incoming sensor
                                         ' starts first, both indexes are the same.
                                         If Not SensorHasTheMinimumFirstTime Then
-                                            totemstart = Start
+                                            incomingOffset = Start
                                         End If
 
 
@@ -454,7 +442,7 @@ Public Class DataSet
                                         ' overlap the merged dataset's values win over the
                                         ' existing ones.
                                         For i As Integer = Start To Start + Num - 1
-                                            vals(i) = sensor.Values(i - totemstart)
+                                            vals(i) = sensor.Values(i - incomingOffset)
                                         Next
 
 
@@ -463,8 +451,6 @@ Public Class DataSet
                                         ' earlier than dSensor's first time get 0. Continuing the
                                         ' example, slots 8 to 10 come from dSensor.
                                         If dSensor.LastTime.Ticks > sensor.LastTime.Ticks Then
-                                            Dim titi As Integer = CInt(dSensor.LastTime.Subtract(sensor.LastTime).TotalSeconds / sensor.TimeStep)
-
                                             For i As Integer = Start + Num To MaxNum - 1
                                                 Dim curTime As DateTime = NewStart.AddSeconds(i * sensor.TimeStep)
                                                 If curTime.Ticks < dSensor.FirstTime.Ticks Then
@@ -487,7 +473,6 @@ Public Class DataSet
                         End If
 
                     Catch ex As Exception
-                        Dim mystr As String = station.Name
                         Throw
                     End Try
                 Next
@@ -498,8 +483,8 @@ Public Class DataSet
         Finally
             ' The progress form is closed and disposed even in console mode, where it was never
             ' shown.
-            frmTest.Close()
-            frmTest.Dispose()
+            frmProgress.Close()
+            frmProgress.Dispose()
         End Try
     End Sub
 
@@ -1048,10 +1033,10 @@ Public Class DataSet
     ''' returned string, not as exceptions.
     ''' </summary>
     Public Function ValidateSchema(ByVal SchemaFileName As String) As String
-        Dim frmTest As New frmSuivi
-        frmTest.ProgressBar1.Maximum = 100
+        Dim frmProgress As New frmSuivi
+        frmProgress.ProgressBar1.Maximum = 100
         Application.DoEvents()
-        frmTest.Show()
+        frmProgress.Show()
         Try
             ' Reading Stations first loads existing data, so the schema is merged into it instead
             ' of replacing it.
@@ -1061,19 +1046,19 @@ Public Class DataSet
                 Dim Separators() As Char = ",".ToCharArray()
                 ' ExportSchema writes UTF-16. StreamReader detects that from the byte order mark.
                 Dim Reader As New StreamReader(FStream)
-                Dim Int As String
+                Dim header As String
                 Dim Percent As Single
-                Int = Reader.ReadLine
+                header = Reader.ReadLine
                 Dim nStat As Integer
                 ' With another first line nothing is added, yet "OK" is still returned.
-                If Int = "VELRARO DataSet Schema" Then
+                If header = "VELRARO DataSet Schema" Then
                     nStat = CInt(Reader.ReadLine)
                     For i As Integer = 0 To nStat - 1
                         Percent = CSng(100 * (i + 1) / nStat)
-                        frmTest.Title = "ValidatingSchema @ " & String.Format("{0:0.00}%", Percent)
-                        frmTest.ProgressBar1.Value = CInt(Percent)
+                        frmProgress.Title = "ValidatingSchema @ " & String.Format("{0:0.00}%", Percent)
+                        frmProgress.ProgressBar1.Value = CInt(Percent)
                         Application.DoEvents()
-                        frmTest.Refresh()
+                        frmProgress.Refresh()
                         tempData = Reader.ReadLine.Split(Separators)
                         ' Five fields means the station name held one comma. The first two are
                         ' joined back, so "A,B,1,2,3" gives name "A,B" with x = 1, y = 2, z = 3.
@@ -1097,8 +1082,8 @@ Public Class DataSet
                             Sensor.FromString(Reader.ReadLine)
                             Dim CSen As Sensor = S.Sensors.Find(Sensor)
                             If CSen Is Nothing Then
-                                Dim facto As New SensorFactory
-                                CSen = facto.CreateNew(Sensor)
+                                Dim factory As New SensorFactory
+                                CSen = factory.CreateNew(Sensor)
                                 S.Sensors.Add(CSen)
                             End If
                         Next
@@ -1111,8 +1096,8 @@ Public Class DataSet
         Catch ex As Exception
             Return "Erreur de validation du schéma : " & ex.Message & ex.StackTrace
         Finally
-            frmTest.Close()
-            frmTest.Dispose()
+            frmProgress.Close()
+            frmProgress.Dispose()
         End Try
     End Function
 
@@ -1159,10 +1144,10 @@ Public Class DataSet
     ''' </summary>
     Public Sub ValidateSchemaFromXML(ByVal SchemaFileName As String)
 
-        Dim frmTest As New frmSuivi
-        frmTest.ProgressBar1.Maximum = 100
+        Dim frmProgress As New frmSuivi
+        frmProgress.ProgressBar1.Maximum = 100
         Application.DoEvents()
-        frmTest.Show()
+        frmProgress.Show()
         Dim Stats As Stations = Me.Stations()
         Dim xmlDoc As New Xml.XmlDocument
         Dim StationNodes As Xml.XmlNodeList
@@ -1172,8 +1157,8 @@ Public Class DataSet
         For i As Integer = 0 To StationNodes.Count - 1
             Dim Percent As Single
             Percent = CSng(100 * (i + 1) / StationNodes.Count)
-            frmTest.Title = "ValidatingSchema @ " & String.Format("{0:0.00}%", Percent)
-            frmTest.ProgressBar1.Value = CInt(Percent)
+            frmProgress.Title = "ValidatingSchema @ " & String.Format("{0:0.00}%", Percent)
+            frmProgress.ProgressBar1.Value = CInt(Percent)
             Application.DoEvents()
             Dim station As Xml.XmlNode
             station = StationNodes(i)
@@ -1223,8 +1208,8 @@ Public Class DataSet
         Next
         ' Keeps the added schema from being replaced by a disk read on the next Stations access.
         Me.IsInMemory = True
-        frmTest.Close()
-        frmTest.Dispose()
+        frmProgress.Close()
+        frmProgress.Dispose()
     End Sub
 
 
@@ -1306,11 +1291,11 @@ Public Class DataSet
             sta = Me.Stations.Find(stationName)
 
             Dim sOffset As Xml.XmlNode
-            sOffset = CType(stationNodes(nodeIndex), Xml.XmlNode).Item("offset")
+            sOffset = stationNodes(nodeIndex).Item("offset")
             ' Old offset, lastDate and lastValue elements are removed before new ones are
             ' appended, so repeated updates do not duplicate them.
             If Not sOffset Is Nothing Then
-                CType(stationNodes(nodeIndex), Xml.XmlNode).RemoveChild(sOffset)
+                stationNodes(nodeIndex).RemoveChild(sOffset)
             End If
             appendElemAndValue(xmlDoc, stationNodes(nodeIndex), "offset", CStr(sta.Offset))
 
@@ -1386,10 +1371,10 @@ Public Class DataSet
         Dim sensorsDates(sensorsNames.Count - 1) As List(Of DateTime)
         Dim sensorsTimesteps(sensorsNames.Count - 1) As List(Of Single)
         Dim sensorsCount(sensorsNames.Count - 1) As Integer
-        Dim sensorsEmpty(sensorsNames.Count - 1) As Integer
+        Dim sensorsWithValues(sensorsNames.Count - 1) As Integer
 
         sensorsCount.Initialize()
-        sensorsEmpty.Initialize()
+        sensorsWithValues.Initialize()
 
         For j As Integer = 0 To sensorsNames.Count - 1
             sensorsDates(j) = New List(Of DateTime)
@@ -1406,7 +1391,7 @@ Public Class DataSet
                         If sen.Count = 0 Then
                             Continue For
                         End If
-                        sensorsEmpty(senNameIndex) += 1
+                        sensorsWithValues(senNameIndex) += 1
                         ' Only each sensor's first and last times are collected, without
                         ' duplicates. After sorting, the two ends of the list give the overall
                         ' range.
@@ -1438,7 +1423,7 @@ Public Class DataSet
 
             appendElemAndValue(xmlDoc, xmlNodeSensorInfo, "description", sensorsNames(senNameIndex))
             appendElemAndValue(xmlDoc, xmlNodeSensorInfo, "count", CStr(sensorsCount(senNameIndex)))
-            appendElemAndValue(xmlDoc, xmlNodeSensorInfo, "empty", CStr(sensorsCount(senNameIndex) - sensorsEmpty(senNameIndex)))
+            appendElemAndValue(xmlDoc, xmlNodeSensorInfo, "empty", CStr(sensorsCount(senNameIndex) - sensorsWithValues(senNameIndex)))
             ' A description with dates also has at least one timestep entry, so Average never sees
             ' an empty list.
             If sensorsDates(senNameIndex).Count > 0 Then
@@ -1456,7 +1441,7 @@ Public Class DataSet
         sensorsDates = Nothing
         sensorsTimesteps = Nothing
         sensorsCount = Nothing
-        sensorsEmpty = Nothing
+        sensorsWithValues = Nothing
     End Sub
 
     ''' <summary>
@@ -1484,8 +1469,7 @@ Public Class DataSet
                 Writer.Close()
             End Using
         Catch ex As Exception
-            Dim toto As String = ex.Message & ex.StackTrace
-            Throw New Exception(toto)
+            Throw New Exception(ex.Message & ex.StackTrace)
         End Try
     End Sub
     ''' <summary>
@@ -1512,8 +1496,7 @@ Public Class DataSet
                 Writer.Close()
             End Using
         Catch ex As Exception
-            Dim toto As String = ex.Message & ex.StackTrace
-            Throw New Exception(toto)
+            Throw New Exception(ex.Message & ex.StackTrace)
         End Try
     End Sub
 
@@ -1591,8 +1574,7 @@ Public Class DataSet
                 Reader.Close()
             End Using
         Catch ex As Exception
-            Dim toto As String = ex.Message & ex.StackTrace
-            Throw New Exception(toto)
+            Throw New Exception(ex.Message & ex.StackTrace)
         End Try
     End Sub
 
@@ -1704,21 +1686,21 @@ Public Class DataSet
         End If
         binaryWriter.Write(mStations.Count)
 
-        Dim frmTest As New frmSuivi
+        Dim frmProgress As New frmSuivi
         If Not isModeConsole Then
-            frmTest.ProgressBar1.Maximum = 100
+            frmProgress.ProgressBar1.Maximum = 100
             Application.DoEvents()
-            frmTest.Show()
+            frmProgress.Show()
         End If
 
         For StatNum As Integer = 0 To mStations.Count - 1
             Dim Station As Station = mStations(StatNum)
             ' Progress uses StatNum / Count, so the last station shows (n - 1) / n and the bar
             ' never reaches 100. With no stations the loop does not run.
-            frmTest.Title = "Writing:'" & Description & "'@" & String.Format("{0:0.0%}", StatNum / mStations.Count) & MemStatus()
-            frmTest.ProgressBar1.Value = CInt(100 * StatNum / mStations.Count)
+            frmProgress.Title = "Writing:'" & Description & "'@" & String.Format("{0:0.0%}", StatNum / mStations.Count) & MemStatus()
+            frmProgress.ProgressBar1.Value = CInt(100 * StatNum / mStations.Count)
             Application.DoEvents()
-            frmTest.Refresh()
+            frmProgress.Refresh()
 
             binaryWriter.Write(Station.Name)
             binaryWriter.Write(Station.Code)
@@ -1743,8 +1725,8 @@ Public Class DataSet
                 factory.Write(binaryWriter, sensor, WriteAsSingle, Me.ConstantTimeStep)
             Next
         Next
-        frmTest.Close()
-        frmTest.Dispose()
+        frmProgress.Close()
+        frmProgress.Dispose()
     End Sub
 
     ''' <summary>
@@ -1825,7 +1807,7 @@ Public Class DataSet
         Me.LastDate = maxDate
         Me.LastUpdate = lastUpdate
 
-        Dim point As String = Nothing
+        Dim copiedPath As String = Nothing
         Dim xmlFullFileName As String
         ' If FileName contains no lowercase ".velraro", the XML path is the same as the database file
         ' name.
@@ -1842,15 +1824,15 @@ Public Class DataSet
             TestWebPath = tempNodes(0).ChildNodes(0).Value
             If TestWebPath <> "-" Then
                 System.IO.File.Copy(xmlFullFileName, TestWebPath, True)
-                point = TestWebPath
+                copiedPath = TestWebPath
             Else
-                point = Nothing
+                copiedPath = Nothing
             End If
         Else
             'just pass
         End If
 
-        Return point
+        Return copiedPath
     End Function
 
 
@@ -1882,7 +1864,6 @@ Public Class DataSet
     ''' dataset is cleared, not in memory, and the error reaches the caller.
     ''' </summary>
     Public Sub Read(ByVal constanttimestep As Boolean, Optional ByVal fullFileName As String = Nothing)
-        Dim Success As Boolean = False
         Dim Trys As Integer = 3
 
 
@@ -1929,11 +1910,9 @@ Public Class DataSet
                 RaiseEvent Opened()
 
             Catch ex As Exception
-                Dim st As String = ex.Message & ex.StackTrace & Now
                 ' Close clears any partly read stations and raises Closed once for every failed
                 ' attempt.
                 Close()
-                Success = False
                 If i = Trys Then Throw
                 Threading.Thread.Sleep(5000)
                 Continue For
@@ -2095,20 +2074,20 @@ Public Class DataSet
 
         Dim tok() As String = Me.FullFileName.Split("\"c)
         Console.Write("    loading '" & tok.Last & "' ... ")
-        Dim point As Integer = Console.CursorLeft
+        Dim progressColumn As Integer = Console.CursorLeft
         Dim ft As DateTime
 
         Try
             Dim rootNode As Xml.XmlNode = doc.DocumentElement
             Dim rootNodeChildNodes As Xml.XmlNodeList = rootNode.ChildNodes
 
-            Dim _tt As Integer = rootNodeChildNodes.Count
+            Dim childCount As Integer = rootNodeChildNodes.Count
 
             For i As Integer = 1 To rootNodeChildNodes.Count - 1
-                Console.CursorLeft = point
+                Console.CursorLeft = progressColumn
                 ' The count includes the skipped first child. With timeZone plus 4 series, the
                 ' first series shows 40%.
-                Console.Write(CInt(100 * (i + 1) / _tt) & "%  ")
+                Console.Write(CInt(100 * (i + 1) / childCount) & "%  ")
 
                 Dim DasHeaderXml As Xml.XmlNode = rootNodeChildNodes(i)("header")
                 Dim DasStation_id As String
@@ -2152,8 +2131,8 @@ Public Class DataSet
                         OneSensor.FirstTime = DatDas
                         ft = DatDas
                     ElseIf k = 2 Then
-                        Dim stepp As Integer = CInt(DatDas.Subtract(ft).TotalSeconds)
-                        OneSensor.TimeStep = stepp
+                        Dim stepSeconds As Integer = CInt(DatDas.Subtract(ft).TotalSeconds)
+                        OneSensor.TimeStep = stepSeconds
                     End If
 
 
@@ -2166,7 +2145,7 @@ Public Class DataSet
                 Next
             Next
 
-            Console.CursorLeft = point
+            Console.CursorLeft = progressColumn
             Console.WriteLine("Done")
 
             mIsInMemory = True
@@ -2210,7 +2189,7 @@ Public Class DataSet
             timeZoneNode = xmldoc.CreateElement("timeZone")
             Dim timeZoneValue As XmlNode
             timeZoneValue = xmldoc.CreateTextNode("super1")
-            timeZoneValue.Value = CType(0, String)
+            timeZoneValue.Value = "0"
             timeZoneNode.AppendChild(timeZoneValue)
             RootNode.AppendChild(timeZoneNode)
 
@@ -2304,8 +2283,6 @@ Public Class DataSet
                     Dim eventNode As XmlNode
                     eventNode = xmldoc.CreateElement("event")
 
-                    Dim DasDateTime As String
-                    DasDateTime = sensor(dIndex).ToString
                     Dim eventNodeDate As XmlAttribute
                     eventNodeDate = xmldoc.CreateAttribute("date")
                     eventNodeDate.Value = sensor(dIndex).ToString("yyyy-MM-dd")
@@ -2567,8 +2544,7 @@ Public Class DataSet
 
 
         Catch ex As Exception
-            Dim titi As String = ex.Message & ex.StackTrace
-            Throw New Exception(titi)
+            Throw New Exception(ex.Message & ex.StackTrace)
         End Try
     End Sub
 
@@ -2577,19 +2553,19 @@ Public Class DataSet
     ''' ignored.
     ''' </summary>
     Public Function LastDateInDataset() As DateTime
-        Dim DateMin As DateTime = DateTime.MinValue
+        Dim DateMax As DateTime = DateTime.MinValue
         For Each station As Station In Stations
             For Each sensor As Sensor In station.Sensors
                 Try
-                    If sensor.LastTime.Subtract(DateMin).TotalSeconds > 0 Then
-                        DateMin = sensor.LastTime
+                    If sensor.LastTime.Subtract(DateMax).TotalSeconds > 0 Then
+                        DateMax = sensor.LastTime
                     End If
                 Catch ex As Exception
 
                 End Try
             Next
         Next
-        Return DateMin
+        Return DateMax
 
     End Function
 
@@ -2611,8 +2587,6 @@ Public Class DataSet
                         If sensor.FirstTime < DateMin Then
                             If sensor.FirstTime.Year > 1000 Then
                                 DateMin = sensor.FirstTime
-                            Else
-                                Dim fdkl As Integer = 0
                             End If
                         End If
                     End If
@@ -2641,10 +2615,7 @@ Public Class DataSet
     ''' "Run 12.00" and all other characters pass through unchanged.
     ''' </summary>
     Public Function ReplaceDatasetCharacters(ByVal inputString As String) As String
-        Dim returnString As String
-        returnString = inputString.Replace(":", ".")
-
-        Return returnString
+        Return inputString.Replace(":", ".")
     End Function
 
 End Class
