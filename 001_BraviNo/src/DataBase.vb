@@ -686,7 +686,7 @@ Public Class DataBase
                     mLastComputer = br.ReadString
                     mLastUser = br.ReadString
                     mLastDateModified = Date.FromBinary(br.ReadInt64)
-                    Dim dbiVersion As Single = br.ReadSingle()
+                    Dim fileVersion As Single = br.ReadSingle()
                     mDescription = br.ReadString
                     mDateCreated = Date.FromBinary(br.ReadInt64)
                     Dim nGroup As Integer = br.ReadInt32()
@@ -699,7 +699,7 @@ Public Class DataBase
                         Dim grpKey As String
                         ' Group and dataset keys exist only in files whose version is above 1.001;
                         ' older files leave the keys unset.
-                        If dbiVersion > 1.001F Then
+                        If fileVersion > 1.001F Then
                             grpKey = br.ReadString
                             grp.Key = grpKey
                         End If
@@ -710,24 +710,24 @@ Public Class DataBase
                             Dim dsDateCapture As DateTime = Date.FromBinary(br.ReadInt64)
                             Dim dsDateRecept As DateTime = Date.FromBinary(br.ReadInt64)
                             Dim dsDateCreation As DateTime = Date.FromBinary(br.ReadInt64)
-                            Dim endDateCuttent As String = br.ReadString
+                            Dim markerOrFileName As String = br.ReadString
                             Dim dsDateFirst As DateTime
                             Dim dsDateLast As DateTime
                             Dim dsFileName As String
                             ' A string containing "FirstDate" marks the newer layout (marker,
                             ' FirstDate, marker, LastDate, FileName); otherwise the string already
                             ' is the FileName.
-                            If endDateCuttent.Contains("FirstDate") Then
+                            If markerOrFileName.Contains("FirstDate") Then
                                 dsDateFirst = Date.FromBinary(br.ReadInt64)
                                 br.ReadString()
                                 dsDateLast = Date.FromBinary(br.ReadInt64)
                                 dsFileName = br.ReadString
                             Else
-                                dsFileName = endDateCuttent
+                                dsFileName = markerOrFileName
                             End If
                             Dim ds As New DataSet(dsName, dsDateCapture, dsDateRecept)
                             Dim dsKey As String
-                            If dbiVersion > 1.001F Then
+                            If fileVersion > 1.001F Then
                                 dsKey = br.ReadString
                                 ds.Key = dsKey
                             End If
@@ -942,7 +942,6 @@ Public Class DataBase
         ' add sorted datasets to the DB groups
 
         '   erase existing DB groups
-        mGroups = Nothing
         mGroups = New Groupes
         ' The new collection needs its DataBase link before groups are added.
         mGroups.DataBase = Me
@@ -991,7 +990,7 @@ Public Class DataBase
     ''' seen means another instance saved, and the catalogue is reloaded through Read. Any read
     ''' error is logged and the check waits for the next tick.
     ''' </summary>
-    Private Sub mTimer_Elapsed(ByVal sender As Object, ByVal e As System.EventArgs) Handles mTimer.Tick
+    Private Sub mTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mTimer.Tick
         Debug.Print("Controle de modif sur le serveur à " & Now.ToString)
         Try
             Using fs As New FileStream(mFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
@@ -1031,49 +1030,48 @@ Public Class DataBase
     Sub RecoverFromBinaryFiles()
         Dim dbDir As New IO.DirectoryInfo("x:\BD_XML")
         Using out As New System.IO.StreamWriter("X:\BDXML_RECOVER.txt")
-        Dim errPath As New List(Of String)
-        Dim resultsPaths As New Generic.Dictionary(Of String, String)
-        Dim line As String = ""
-        Dim pathAll As String = ""
-        Dim first As String = "False"
+            Dim resultsPaths As New Generic.Dictionary(Of String, String)
+            Dim line As String = ""
+            Dim pathAll As String = ""
+            Dim first As String = "False"
 
-        For Each fi As System.IO.FileInfo In dbDir.GetFiles
+            For Each fi As System.IO.FileInfo In dbDir.GetFiles
 
-            If Not fi.Exists Then Continue For
+                If Not fi.Exists Then Continue For
 
-            Try
-                Dim ds As New DataSet
-                ds.FileName = fi.FullName
-                ds.Read(False, Nothing)
+                Try
+                    Dim ds As New DataSet
+                    ds.FileName = fi.FullName
+                    ds.Read(False, Nothing)
 
-                ' Datasets whose first station name contains any listed name are left out of the
-                ' report.
-                If ds.Stations(0).Name.Contains("ARPEGE") Or ds.Stations(0).Name.Contains("AROME") Or ds.Stations(0).Name.Contains("COSMO7") Or ds.Stations(0).Name.Contains("COSMO2") Or ds.Stations(0).Name.Contains("ECMWF") Or ds.Stations(0).Name.Contains("10003") Or ds.Stations(0).Name.Contains("LEPS") Then
+                    ' Datasets whose first station name contains any listed name are left out of the
+                    ' report.
+                    If ds.Stations(0).Name.Contains("ARPEGE") Or ds.Stations(0).Name.Contains("AROME") Or ds.Stations(0).Name.Contains("COSMO7") Or ds.Stations(0).Name.Contains("COSMO2") Or ds.Stations(0).Name.Contains("ECMWF") Or ds.Stations(0).Name.Contains("10003") Or ds.Stations(0).Name.Contains("LEPS") Then
+                        ds.Close()
+                        Continue For
+                    End If
+
+                    pathAll = ""
+                    For i As Integer = 0 To ds.Stations.Count - 1
+                        pathAll = pathAll & ds.Stations(i).Name & ";"
+                    Next
+                    ' pathAll is the station names, each followed by ";"; "True" marks the first file
+                    ' seen with that exact station list.
+                    If Not resultsPaths.ContainsKey(pathAll) Then
+                        resultsPaths.Add(pathAll, line)
+                        first = "True"
+                    Else
+                        first = "False"
+                    End If
+                    line = first & vbTab & ds.Description & vbTab & fi.Name & vbTab & fi.Length & vbTab & pathAll
+                    out.WriteLine(line)
+                    out.Flush()
                     ds.Close()
-                    Continue For
-                End If
 
-                pathAll = ""
-                For i As Integer = 0 To ds.Stations.Count - 1
-                    pathAll = pathAll & ds.Stations(i).Name & ";"
-                Next
-                ' pathAll is the station names, each followed by ";"; "True" marks the first file
-                ' seen with that exact station list.
-                If Not resultsPaths.ContainsKey(pathAll) Then
-                    resultsPaths.Add(pathAll, line)
-                    first = "True"
-                Else
-                    first = "False"
-                End If
-                line = first & vbTab & ds.Description & vbTab & fi.Name & vbTab & fi.Length & vbTab & pathAll
-                out.WriteLine(line)
-                out.Flush()
-                ds.Close()
-
-            Catch ex As Exception
-            End Try
-        Next
-        out.Close()
+                Catch ex As Exception
+                End Try
+            Next
+            out.Close()
         End Using
     End Sub
 #End Region

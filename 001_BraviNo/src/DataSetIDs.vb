@@ -64,7 +64,7 @@ Public Class DataSetID
     ''' checked.
     ''' </summary>
     Friend Sub Read(ByVal SR As StreamReader)
-        Dim mystring As String = SR.ReadLine
+        SR.ReadLine()
         mGroupeName = SR.ReadLine
         mDataSetName = SR.ReadLine
 

@@ -78,12 +78,12 @@ Public Class Engine
                 ' stops the rest.
                 For Each Group As Groupe In DataBase.Groups
                     For Each Item As DataSet In Group.DataSets
-                        Dim deleteII As New FileInfo(Item.FullFileName)
-                        deleteII.Delete()
+                        Dim datasetFile As New FileInfo(Item.FullFileName)
+                        datasetFile.Delete()
                     Next
                 Next
-                Dim deleteI As New FileInfo(DataBase.FileName)
-                deleteI.Delete()
+                Dim databaseFile As New FileInfo(DataBase.FileName)
+                databaseFile.Delete()
 
 
                 DataBase.Close()

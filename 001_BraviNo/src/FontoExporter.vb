@@ -84,13 +84,6 @@ Friend Module FontoExporter
 
         startInfo.WindowStyle = ProcessWindowStyle.Hidden
 
-        Dim fProgress As Single = 0.0F
-        Dim fLastProgress As Single = 0.0F
-        Dim nLastRecord As Integer = 0
-        Dim startTime As Date = Now
-
-        Dim lProcessed As Long = 0
-
         Dim returnProcess = Process.Start(startInfo)
 
         ' Blocks until DbManager exits. Its output goes only to its own logfile.

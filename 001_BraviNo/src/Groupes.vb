@@ -73,10 +73,10 @@ Public Class Groupes
                 Groupe.DataSets.Remove(Groupe.DataSets.Item(0))
             End While
             Groupe.DataBase = Nothing
-            Dim I As New DirectoryInfo(System.IO.Path.Combine(Me.mDB.Path, Groupe.FullPath))
+            Dim folder As New DirectoryInfo(System.IO.Path.Combine(Me.mDB.Path, Groupe.FullPath))
             ' DirectoryInfo.Delete() without recursion throws IOException if the folder still
             ' holds anything.
-            If I.Exists Then I.Delete()
+            If folder.Exists Then folder.Delete()
             Me.mDB.Save()
         End If
     End Sub
