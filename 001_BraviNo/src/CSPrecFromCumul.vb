@@ -273,7 +273,7 @@ Public Class CSPrecFromCumul
         MyBase.Write(BW)
 
         ' Add childs for this specific type of computed sensor
-        BW.Write(CStr(mSensorPrecFullPath))
+        BW.Write(mSensorPrecFullPath)
     End Sub
 
     ''' <summary>

@@ -335,7 +335,6 @@ Public Class CSPrecFromDayAverage
                             ' Test si les 2 echelles de precip ref sont plus grosses que le pas de 24 h (en considerant seulement l'influence du nb de points et pas de SR1 et SR2)
                             If (nbValPerDayF1 >= mNbPointsMin And nbValPerDayF2 >= mNbPointsMin) Then
                                 'la condition est verifiee
-                                Dim SR1Fi As New MeasuredSensor()
                                 Dim SpH As Single = 0.0
 
                                 ' If either reference is finer than hourly, the day is sampled at
@@ -616,10 +615,10 @@ Public Class CSPrecFromDayAverage
         MyBase.Write(BW)
 
         ' This order must match all three Read variants.
-        BW.Write(CInt(mNbPointsMin))
-        BW.Write(CStr(mSensorFullPathRef1))
-        BW.Write(CStr(mSensorFullPathRef2))
-        BW.Write(CStr(mSensorJourFullPath))
+        BW.Write(mNbPointsMin)
+        BW.Write(mSensorFullPathRef1)
+        BW.Write(mSensorFullPathRef2)
+        BW.Write(mSensorJourFullPath)
     End Sub
 
 End Class

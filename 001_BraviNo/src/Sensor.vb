@@ -150,10 +150,7 @@ Public MustInherit Class Sensor
             If D.Ticks > LastTime.Ticks Then Return 0
             Select Case InterpolationMode
                 Case SensorInterpolationModeEnum.ConstantBefore
-                    Dim i0 As Integer = 0
-                    Dim i1 As Integer = mValues.Length - 1
-
-                    Dim deltaS As UInteger = D.Subtract(mFirstTime).TotalSeconds
+                    Dim i1 As Integer
                     ' ConstantBefore takes the sample at or after D, and ConstantAfter takes the
                     ' sample at or before D. With the first time 00:00, a 3600 s step and D =
                     ' 01:30, indexhigh gives 2 (02:00) and indexlow gives 1 (01:00).
@@ -506,7 +503,6 @@ Public MustInherit Class Sensor
         'Test if the first date is just before the date time step
         Dim d0 As DateTime = Dates(i0)
         fromDate = d0
-        Dim delta As Double = d0.Subtract(fromDate).TotalSeconds
         If d0.Subtract(fromDate).TotalSeconds < -2 Then 'If the start date is just before the timestep
             Values = Nothing
             FirstTime = Nothing
@@ -575,16 +571,15 @@ Public MustInherit Class Sensor
     Public Sub FillSensorConstantTimeStep(ByVal listOfPoints As List(Of Point), ByVal timestep As Integer)
         ' listOfPoints must not be empty and must be ordered by time. The series starts as one
         ' slot at the first date and grows through AddOrReplace.
-        Dim fistdate As Date = listOfPoints(0).Time
-        Dim num As Integer = CInt(listOfPoints(listOfPoints.Count - 1).Time.Subtract(fistdate).TotalSeconds / timestep) + 1
-        init(1, timestep, fistdate)
-        Dim im As SensorInterpolationModeEnum = InterpolationMode
+        Dim firstDate As Date = listOfPoints(0).Time
+        init(1, timestep, firstDate)
+        Dim callerMode As SensorInterpolationModeEnum = InterpolationMode
         InterpolationMode = SensorInterpolationModeEnum.Linear
         For i = 0 To listOfPoints.Count - 1
             AddOrReplace(listOfPoints(i).Time, listOfPoints(i).Value)
         Next
         ' The caller's interpolation mode is restored after the fill.
-        InterpolationMode = im
+        InterpolationMode = callerMode
     End Sub
     'This method uses to calibrate to match with antoher time step
     Public Sub ModifySensorWithOtherConstantTimeStep(ByVal NewFirstTime As DateTime, ByVal NewTimeStep As Integer)

@@ -14,9 +14,9 @@ Public Class SensorFactory
                         Return myPrec
 
                     Case "TempFromDayAverage"
-                        Dim myPrec As New CSTempFromDayAverage
-                        myPrec.SchemaData = SchemaData
-                        Return myPrec
+                        Dim myTemp As New CSTempFromDayAverage
+                        myTemp.SchemaData = SchemaData
+                        Return myTemp
 
                     Case "PrecFromCumul"
                         Dim myPrec As New CSPrecFromCumul

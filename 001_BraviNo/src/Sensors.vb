@@ -104,7 +104,6 @@ Public Class Sensors
                 Try
                     sensor.AddToYValues(Value)
                 Catch ex As Exception
-                    Dim msg As String = ex.Message
                 End Try
             End If
         Next

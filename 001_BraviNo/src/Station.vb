@@ -9,7 +9,7 @@ Public Class Station
     Private mName As String = "New Station"
     Private mConcern As String = ""
     Private mX As Single
-    Private mYY As Single
+    Private mY As Single
     Private mZ As Single
     ''' <summary>
     ''' Every new instance gets a fresh key; only Clone() copies the original key over it.
@@ -50,7 +50,7 @@ Public Class Station
         Me.New()
         mName = Name
         mX = X
-        mYY = Y
+        mY = Y
         mZ = Z
     End Sub
 
@@ -61,13 +61,13 @@ Public Class Station
         mCode = Code
         mConcern = Concern
         mX = X
-        mYY = Y
+        mY = Y
         mZ = Z
     End Sub
 
 
     Public Function Clone() As Station
-        Dim myStation As New Station(mName, mCode, mConcern, mX, mYY, mZ)
+        Dim myStation As New Station(mName, mCode, mConcern, mX, mY, mZ)
 
         ' Keeps the key, so the clone counts as the same station for key lookups. Sensors.Add
         ' re-points each copied sensor to the clone.
@@ -85,7 +85,7 @@ Public Class Station
     ''' matches. The copy gets a new Key.
     ''' </summary>
     Public Function Clone(ByVal SensorCategory As SensorCategoryEnum) As Station
-        Dim myStation As New Station(mName, mCode, mConcern, mX, mYY, mZ)
+        Dim myStation As New Station(mName, mCode, mConcern, mX, mY, mZ)
 
         Dim Sensor As Sensor
         For Each Sensor In mSensors
@@ -102,7 +102,7 @@ Public Class Station
     ''' a new Key.
     ''' </summary>
     Function ClonePartial(ByVal StartDate As Date, ByVal EndDate As Date) As Station
-        Dim myStation As New Station(mName, mCode, mConcern, mX, mYY, mZ)
+        Dim myStation As New Station(mName, mCode, mConcern, mX, mY, mZ)
 
         Dim Sensor As Sensor
         For Each Sensor In mSensors
@@ -116,7 +116,7 @@ Public Class Station
     ''' when the station has none.
     ''' </summary>
     Function ClonePartial(ByVal SensorCategory As SensorCategoryEnum, ByVal StartDate As Date, ByVal EndDate As Date) As Station
-        Dim myStation As New Station(mName, mCode, mConcern, mX, mYY, mZ)
+        Dim myStation As New Station(mName, mCode, mConcern, mX, mY, mZ)
 
         Dim Sensor As Sensor
         For Each Sensor In mSensors
@@ -204,10 +204,10 @@ Public Class Station
 
     Public Property Y() As Single
         Get
-            Return mYY
+            Return mY
         End Get
         Set(ByVal Value As Single)
-            mYY = Value
+            mY = Value
         End Set
     End Property
 
