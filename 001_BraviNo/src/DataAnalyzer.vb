@@ -1,4 +1,3 @@
-Imports SQLite
 Imports System.Text.RegularExpressions
 Imports System.Math
 
@@ -254,7 +253,7 @@ Public Class DataAnalyzer
                 Dim sta As Station
                 Dim tempDSName As String
 
-                For Each stations As String In mListStations
+                For Each stationName As String In mListStations
 
                     sta = Nothing
                     tempDateFinal = mDateStart
@@ -264,7 +263,7 @@ Public Class DataAnalyzer
                     ' for every later date.
                     Ds = myGroup.DataSets.Find(tempDSName & " 01")
                     If Ds IsNot Nothing Then
-                        sta = Ds.Stations.Find(stations)?.Clone
+                        sta = Ds.Stations.Find(stationName)?.Clone
                         If sta IsNot Nothing Then
                             Dim tempString = CreateDSMembers(Ds, sta.Name)
                             If tempString <> "OK" Then
@@ -283,7 +282,6 @@ Public Class DataAnalyzer
                     ' Frequency 24 give three dates.
                     Do
                         'REINITIALISE LES LISTES
-                        Dim listofmaxHours As New List(Of Integer)
                         Dim listofmax As New List(Of Single)
                         Dim listofmaxSorted As New List(Of Single)
                         Dim listofmaxSorted2 As New List(Of Integer)
@@ -314,11 +312,11 @@ Public Class DataAnalyzer
                         ' Turns sorted peaks into 1-based member numbers. Peaks 5, 2, 9 for
                         ' members 1, 2, 3 sort to 2, 5, 9 and give the ranking 2, 1, 3. Equal
                         ' peaks take their members in member order, each member once.
-                        For Each triepeu As Single In listofmaxSorted
+                        For Each sortedPeak As Single In listofmaxSorted
                             Dim temppos As Integer = 1
 
-                            For Each listofmaxH As Single In listofmax
-                                If listofmaxH = triepeu AndAlso Not listofmaxSorted2.Contains(temppos) Then
+                            For Each peak As Single In listofmax
+                                If peak = sortedPeak AndAlso Not listofmaxSorted2.Contains(temppos) Then
                                     listofmaxSorted2.Add(temppos)
                                     Exit For
                                 End If
@@ -335,13 +333,13 @@ Public Class DataAnalyzer
                             Else
                                 tempDSName = mDM.StringDater(tempDateFinal, mGenericName) & " " & listofmaxSorted2(k - 1).ToString
                             End If
-                            Dim numm As String = ""
+                            Dim num As String = ""
                             If k < 10 Then
-                                numm = "0" & k.ToString
+                                num = "0" & k.ToString
                             Else
-                                numm = k.ToString
+                                num = k.ToString
                             End If
-                            Ds = myGroup.DataSets.Find("Prévision LEPS " & mLeadTime.ToString & "h " & numm & " " & sta.Name)
+                            Ds = myGroup.DataSets.Find("Prévision LEPS " & mLeadTime.ToString & "h " & num & " " & sta.Name)
 
                             If Ds IsNot Nothing Then
 
@@ -583,10 +581,6 @@ Public Class DataAnalyzer
         ' therefore list stations and sensors in the same order as member 1 and hold at least as
         ' many points. Stations other than "|22", "|20" and "|42" are skipped and keep no points.
         For i As Integer = 0 To listofQuantilesDataSet(0).Stations.Count - 1
-            Dim stationname As String = ""
-
-            stationname = "|22"
-
             If listofQuantilesDataSet(0).Stations(i).Name.Contains("|22") Or listofQuantilesDataSet(0).Stations(i).Name.Contains("|20") Or listofQuantilesDataSet(0).Stations(i).Name.Contains("|42") Then
             Else
                 Continue For

@@ -191,7 +191,7 @@ Public Class StochasticGenerator
                         ' The day runs from 1 to the last day of the scenario month,
                         ' inclusive.
                         Dim aDay As Integer = Rnd1.Next(1, DateTime.DaysInMonth(CurrentDateinScena.Year, CurrentDateinScena.Month) + 1)
-                        Dim aMonth As Integer = CInt(Rnd1.Next(0, _NumCorMonth))
+                        Dim aMonth As Integer = Rnd1.Next(0, _NumCorMonth)
                         ' Centres the month offset: NumCorMonth = 3 gives -1 to 1; 4 gives -2
                         ' to 1, since CInt rounds 1.5 to 2.
                         Dim TMPNumOfCoorMonth As Integer = CInt((_NumCorMonth - 1) / 2)
@@ -201,7 +201,7 @@ Public Class StochasticGenerator
                         ' inclusive.
                         Dim aYear As Integer = Rnd1.Next(0, _DateEndRef.Year - _DateStartRef.Year + 1)
 
-                        ReferenceDate = ReferenceDate.AddMonths(CInt(CurrentDateinScena.Month) + aMonth - _DateStartRef.Month)
+                        ReferenceDate = ReferenceDate.AddMonths(CurrentDateinScena.Month + aMonth - _DateStartRef.Month)
                         ReferenceDate = ReferenceDate.AddYears(aYear)
                         ' Example: reference start on the first of January, scenario month 7,
                         ' offset -1, aYear 3 and aDay 31 give the first of July three years
@@ -235,46 +235,45 @@ Public Class StochasticGenerator
 
                     Try
 
-                        Dim MyDir = New DirectoryInfo(_FolderName)
                         ' One header line, then tab-separated rows of date, precipitation
                         ' factor and temperature offset, parsed with the current culture.
                         Using sr As StreamReader = New StreamReader(_FolderName & "\" & Station.Name & ".txt")
 
-                        sr.ReadLine()
+                            sr.ReadLine()
 
-                        ' Defaults 1.0 and 0.0 leave values unchanged on days without a
-                        ' matching row.
-                        Dim LN() As String = Nothing
-                        For Il = 0 To DayList.Count - 1
-                            PrecipCor.Add(1.0)
-                            TempeCor.Add(0.0)
-                            Dim DateCor As Date
-                            ' The reader never rewinds, so rows must be in ascending date
-                            ' order; rows before the current day are consumed and skipped, and a
-                            ' row of a later day waits for that day. The end of the file ends
-                            ' the search.
-                            Do
-                                If LN Is Nothing Then
-                                    If sr.EndOfStream Then Exit Do
-                                    LN = Split(sr.ReadLine(), vbTab)
-                                End If
-                                DateCor = Date.ParseExact(LN(0), "dd.MM.yyyy", System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat)
-                                Dim diff = DateCor.Subtract(DayList.Item(Il))
+                            ' Defaults 1.0 and 0.0 leave values unchanged on days without a
+                            ' matching row.
+                            Dim LN() As String = Nothing
+                            For Il = 0 To DayList.Count - 1
+                                PrecipCor.Add(1.0)
+                                TempeCor.Add(0.0)
+                                Dim DateCor As Date
+                                ' The reader never rewinds, so rows must be in ascending date
+                                ' order; rows before the current day are consumed and skipped, and a
+                                ' row of a later day waits for that day. The end of the file ends
+                                ' the search.
+                                Do
+                                    If LN Is Nothing Then
+                                        If sr.EndOfStream Then Exit Do
+                                        LN = Split(sr.ReadLine(), vbTab)
+                                    End If
+                                    DateCor = Date.ParseExact(LN(0), "dd.MM.yyyy", System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat)
+                                    Dim diff = DateCor.Subtract(DayList.Item(Il))
 
-                                If diff.TotalDays = 0 Then
-                                    PrecipCor.Item(Il) = CSng(LN(1))
-                                    TempeCor.Item(Il) = CSng(LN(2))
-                                    Exit Do
-                                End If
+                                    If diff.TotalDays = 0 Then
+                                        PrecipCor.Item(Il) = CSng(LN(1))
+                                        TempeCor.Item(Il) = CSng(LN(2))
+                                        Exit Do
+                                    End If
 
-                                ' A later row stops the search and the day keeps its defaults.
-                                If diff.TotalDays > 0 Then Exit Do
-                                LN = Nothing
-                            Loop
+                                    ' A later row stops the search and the day keeps its defaults.
+                                    If diff.TotalDays > 0 Then Exit Do
+                                    LN = Nothing
+                                Loop
 
-                        Next Il
+                            Next Il
 
-                        sr.Close()
+                            sr.Close()
                         End Using
                     Catch ex As Exception
                         ' Any read or parse error closes the file and aborts all remaining

@@ -35,8 +35,8 @@ Public Module ZipController
         ' Packaging also writes a [Content_Types].xml entry, which is why readers filter
         ' entries by extension.
         Using zip = System.IO.Packaging.Package.Open(outputFileFullPath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
-        AddFileToArchive(zip, inputFileFullPath, nameOfFileInsideZip)
-        zip.Close()
+            AddFileToArchive(zip, inputFileFullPath, nameOfFileInsideZip)
+            zip.Close()
         End Using
 
     End Sub
@@ -46,14 +46,14 @@ Public Module ZipController
         If (File.Exists(outputFileFullPath)) Then File.Delete(outputFileFullPath)
 
         Using myZip = System.IO.Packaging.Package.Open(outputFileFullPath, FileMode.OpenOrCreate, FileAccess.ReadWrite)
-        ' Parts are named by file name alone, so equal names from different folders collide.
-        For Each fileToAdd As String In inputFilePaths
+            ' Parts are named by file name alone, so equal names from different folders collide.
+            For Each fileToAdd As String In inputFilePaths
 
-            Dim f As New FileInfo(fileToAdd)
-            AddFileToArchive(myZip, f.FullName, f.Name)
-        Next
+                Dim f As New FileInfo(fileToAdd)
+                AddFileToArchive(myZip, f.FullName, f.Name)
+            Next
 
-        myZip.Close()
+            myZip.Close()
         End Using
 
     End Sub
@@ -79,10 +79,10 @@ Public Module ZipController
         Dim mimeType As String = System.Net.Mime.MediaTypeNames.Application.Zip
         Dim zipPart As PackagePart = zip.CreatePart(relativeUri, mimeType, CompressionOption.Normal)
 
-        Dim fsub() As Byte = File.ReadAllBytes(fileToAdd)
+        Dim fileBytes() As Byte = File.ReadAllBytes(fileToAdd)
         ' The whole file is loaded into memory; the part is committed when the caller closes
         ' the package.
-        zipPart.GetStream.Write(fsub, 0, fsub.Length)
+        zipPart.GetStream.Write(fileBytes, 0, fileBytes.Length)
 
     End Sub
 
@@ -96,10 +96,10 @@ Public Module ZipController
         Dim fileList As List(Of String) = ListCompressedFilesFilteredByExtension(compressedFileFullPath, "xbin")
         If fileList.Count <> 1 Then Throw New Exception(String.Format("Compressed file have an incorrect number of .xbin files ({0}) : '{1}'.", fileList.Count, compressedFileFullPath))
 
-        Dim byteArray As New MemoryStream
-        GetStreamFromCompressedFile(compressedFileFullPath, fileList(0), byteArray)
+        Dim datasetStream As New MemoryStream
+        GetStreamFromCompressedFile(compressedFileFullPath, fileList(0), datasetStream)
 
-        Return byteArray
+        Return datasetStream
     End Function
 
     Public Function GetFileInternalListFromCompressedFile(inputFileFullPath As String) As List(Of String)

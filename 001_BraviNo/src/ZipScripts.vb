@@ -35,7 +35,6 @@ Public Module ZipScripts
 
         Dim myDB = E.Open(velraroFileFullPath)
 
-        Dim Xcount As Integer = 0
         For Each myGrp In myDB.Groups
             For Each myDs In myGrp.DataSets
                 If myDs.FileName.Contains(".newFS") Or myDs.FileName.Contains(".single") Then Continue For
@@ -46,7 +45,6 @@ Public Module ZipScripts
                 Dim oldFI As FileInfo
                 oldFI = New FileInfo(myDs.FullFileName)
                 If Not oldFI.Exists Then
-                    Xcount = Xcount + 1
                     myDs.Close()
                     Continue For
                 End If
@@ -85,7 +83,6 @@ Public Module ZipScripts
 
         Dim myDB = E.Open(velraroFileFullPath)
 
-        Dim Xcount As Integer = 0
         For Each myGrp In myDB.Groups
             For Each myDs In myGrp.DataSets
                 Dim TempDescription As String = myDs.Description
@@ -99,7 +96,6 @@ Public Module ZipScripts
                 Dim oldFI As FileInfo
                 oldFI = New FileInfo(myDs.FullFileName(False))
                 If Not oldFI.Exists Then
-                    Xcount = Xcount + 1
                     myDs.Close()
                     Continue For
                 End If
@@ -136,7 +132,6 @@ Public Module ZipScripts
 
         Dim myDB = E.Open(velraroFileFullPath)
 
-        Dim Xcount As Integer = 0
         For Each myGrp In myDB.Groups
             For Each myDs In myGrp.DataSets
                 Dim TempDescription As String = myDs.Description
@@ -149,7 +144,6 @@ Public Module ZipScripts
                 Dim oldFI As FileInfo
                 oldFI = New FileInfo(myDs.FullFileName(False))
                 If Not oldFI.Exists Then
-                    Xcount = Xcount + 1
                     myDs.Close()
                     Continue For
                 End If
@@ -182,7 +176,6 @@ Public Module ZipScripts
     Public Sub ConvertDatasetToConstantTimeStep(dataset As DataSet, Optional TimeStep As Integer = 3600)
         ' In every branch ConstantTimeStep is False during Read and True during Update. A
         ' missing file exits without saving.
-        Dim Xcount As Integer = 0
         Dim TempDescription As String = dataset.Description
 
         Dim oldFI As FileInfo
@@ -190,7 +183,6 @@ Public Module ZipScripts
         Dim Folder As String = oldFI.Directory.FullName
 
         If Not oldFI.Exists Then
-            Xcount = Xcount + 1
             Exit Sub
         End If
 
@@ -258,14 +250,12 @@ Public Module ZipScripts
     Public Sub ConvertFullVelraroToConstantTimeStep(database As DataBase)
         ' Rewrites every readable dataset with Update(True); one whose Stations throws is
         ' skipped, one with a missing file is still updated.
-        Dim Xcount As Integer = 0
         For Each myGrp In database.Groups
             For Each myDs In myGrp.DataSets
 
-                Dim TempDescription As String = myDs.Description
                 'trying to open otherwise it's incompatible
                 Try
-                    Dim titi = myDs.Stations
+                    Dim loadedStations = myDs.Stations
                 Catch ex As Exception
                     Continue For
                 End Try
@@ -274,7 +264,6 @@ Public Module ZipScripts
                 Dim oldFI As FileInfo
                 oldFI = New FileInfo(myDs.FullFileName(False))
                 If Not oldFI.Exists Then
-                    Xcount = Xcount + 1
                     myDs.Update(True)
                     myDs.Close()
                     Continue For
